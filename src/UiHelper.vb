@@ -1,0 +1,147 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Drawing.Imaging
+Imports System.Globalization
+
+Public Module UiHelper
+    ''' <summary>
+    ''' The key is the name plus the size, compared case-insensitively. Cached icons go to every
+    ''' caller, so disposing one breaks later lookups.
+    ''' </summary>
+    Private ReadOnly IconCache As New Dictionary(Of String, Icon)(StringComparer.OrdinalIgnoreCase)
+
+    Public Function LoadIcon(name As String, Optional size As Integer = 0) As Icon
+        Dim key = name & "|" & size.ToString(CultureInfo.InvariantCulture)
+        Dim icon As Icon = Nothing
+        If IconCache.TryGetValue(key, icon) Then Return icon
+        Using stream = GetType(UiHelper).Assembly.GetManifestResourceStream("ABackup." & name)
+            ' A missing resource returns Nothing and is not cached, so later calls look it up
+            ' again.
+            If stream Is Nothing Then Return Nothing
+            icon = If(size > 0, New Icon(stream, size, size), New Icon(stream))
+        End Using
+        IconCache(key) = icon
+        Return icon
+    End Function
+
+    Public Function LoadBitmap(name As String, size As Integer) As Bitmap
+        Dim icon = LoadIcon(name, size)
+        Return If(icon Is Nothing, Nothing, New Icon(icon, size, size).ToBitmap())
+    End Function
+
+    Public Function LoadImage(name As String) As Image
+        Using stream = GetType(UiHelper).Assembly.GetManifestResourceStream("ABackup." & name)
+            If stream Is Nothing Then Return Nothing
+            Using original = Image.FromStream(stream)
+                ' Copied into a new Bitmap because an image from FromStream needs its stream open
+                ' for as long as the image lives.
+                Return New Bitmap(original)
+            End Using
+        End Using
+    End Function
+
+    Public Function LoadCursor(name As String) As Cursor
+        Using stream = GetType(UiHelper).Assembly.GetManifestResourceStream("ABackup." & name)
+            ' A missing cursor resource falls back to the hand cursor.
+            Return If(stream Is Nothing, Cursors.Hand, New Cursor(stream))
+        End Using
+    End Function
+
+    Private Function TwipsPerPixel(c As Control) As Double
+        Using g = c.CreateGraphics
+            ' There are 1440 twips per inch, so at 96 DPI this is 15.
+            Return 1440.0 / g.DpiX
+        End Using
+    End Function
+
+    '//화면 Center 로 이동
+    Public Sub SetFormCenter(child As Form, Optional owner As Form = Nothing)
+        Dim target As Rectangle = Screen.FromControl(If(owner Is Nothing, child, owner)).WorkingArea
+        Dim left As Integer
+        Dim top As Integer
+
+        If owner Is Nothing Then
+            left = target.Left + (target.Width - child.Width) \ 2
+            ' Without an owner the form sits one third of the way down; e.g. a work area 1040 high
+            ' and a form 400 high gives 213 below the top.
+            top = target.Top + (target.Height - child.Height) \ 3
+        Else '//Center을 지정하면 . 상위에 놓인다
+            left = owner.Left + (owner.Width - child.Width) \ 2
+            top = owner.Top + CInt((owner.Height - child.Height) / 2.7)
+        End If
+
+        If top + child.Height > target.Bottom Then top = target.Bottom - child.Height
+        ' Horizontal clamping is skipped when IsDual, so the form may sit on another monitor.
+        If left + child.Width > target.Right AndAlso Not IsDual Then left = target.Right - child.Width
+        If left < target.Left AndAlso Not IsDual Then left = target.Left
+        ' The top clamp runs last, so a form taller than the work area keeps its top edge visible.
+        If top < target.Top Then top = target.Top
+
+        child.StartPosition = FormStartPosition.Manual
+        child.Location = New Point(left, top)
+    End Sub
+
+    Public Sub SaveFormPos(frm As Form, keyName As String)
+        If frm.WindowState = FormWindowState.Minimized Then Exit Sub
+
+        Dim t = TwipsPerPixel(frm)
+        ' Maximized forms save bounds only when IsDual, using the restore bounds; the maximized
+        ' flag is always written.
+        If frm.WindowState = FormWindowState.Maximized Then
+            If IsDual Then
+                SetConfig("FormPostion", keyName, Twips(frm.RestoreBounds, t))
+            End If
+            SetConfig("FormPostion", keyName & "-IsMax", 1L)
+        Else
+            SetConfig("FormPostion", keyName & "-IsMax", 0L)
+            ' Bounds are stored in twips so they survive a DPI change; 800 px at 96 DPI is 12000
+            ' twips, which restores as 1000 px at 120 DPI.
+            SetConfig("FormPostion", keyName, Twips(frm.Bounds, t))
+        End If
+    End Sub
+
+    Private Function Twips(b As Rectangle, t As Double) As String
+        Return String.Join(";", {CLng(b.Left * t).ToString, CLng(b.Top * t).ToString, CLng(b.Width * t).ToString(), CLng(b.Height * t).ToString()})
+    End Function
+
+    Public Sub SetFormPos(frm As Form, keyName As String)
+        Dim t = TwipsPerPixel(frm)
+        Dim scrClient = Screen.PrimaryScreen.WorkingArea
+        Dim position As String = GetConfig("FormPostion", keyName, "")
+        frm.StartPosition = FormStartPosition.Manual
+        Dim formPosition As String() = position.Split(";"c)
+        Dim twipsPosition As Double() = New Double(3) {}
+        Dim valid As Boolean = (formPosition.Length >= 4)
+        If valid Then
+            For i = 0 To 3
+                If Not Double.TryParse(formPosition(i), NumberStyles.Float, CultureInfo.InvariantCulture, twipsPosition(i)) Then valid = False
+            Next
+        End If
+        ' A missing or malformed entry gives 90% of the primary work area, centered.
+        If Not valid Then
+            frm.Size = New Size(CInt(scrClient.Width * 0.9), CInt(scrClient.Height * 0.9))
+            SetFormCenter(frm)
+        Else
+            frm.Bounds = New Rectangle(CInt((twipsPosition(0) / t)), CInt((twipsPosition(1) / t)), CInt((twipsPosition(2) / t)), CInt((twipsPosition(3) / t)))
+        End If
+
+        Dim doubleClient As Rectangle = SystemInformation.VirtualScreen
+        If Not IsDual Then doubleClient = scrClient
+        ' A form whose left edge is within 33 px of the right side, or past the left side, is
+        ' recentered horizontally.
+        If frm.Left > doubleClient.Right - 33 OrElse frm.Left < doubleClient.Left Then frm.Left = doubleClient.Left + (doubleClient.Width - frm.Width) \ 2
+        If frm.Top > doubleClient.Bottom - 33 OrElse frm.Top < doubleClient.Top Then frm.Top = doubleClient.Top + (doubleClient.Height - frm.Height) \ 3
+        If frm.Left < doubleClient.Left Then frm.Left = doubleClient.Left
+        If frm.Top < doubleClient.Top Then frm.Top = doubleClient.Top
+        If GetConfigLong("FormPostion", keyName & "-IsMax", 0L) = 1L Then frm.WindowState = FormWindowState.Maximized
+        DeleteConfig("FormPostion", keyName)
+    End Sub
+
+    Public Function InputText(owner As IWin32Window, prompt As String, title As String, Optional defaultValue As String = "") As String
+        Using dlg As New frmInput(prompt, title, defaultValue)
+            ' Cancel and an empty entry both return an empty string.
+            Return If(dlg.ShowDialog(owner) = DialogResult.OK, dlg.Value, String.Empty)
+        End Using
+    End Function
+
+End Module
