@@ -36,6 +36,13 @@ Public Class CardPanel
         End Set
     End Property
 
+    ' Control.DeviceDpi 가 없는 런타임(Mono)에서도 화면 배율을 읽는다.
+    Private Shadows ReadOnly Property DeviceDpi As Integer
+        Get
+            Return UiHelper.DeviceDpiOf(Me)
+        End Get
+    End Property
+
     ' 첫 불투명 조상 컨트롤의 배경색 — 카드를 창 배경과 구분해 보이게 한다.
     Private Function OuterBack() As Color
         Dim ctl = Me.Parent

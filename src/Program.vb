@@ -52,6 +52,7 @@ Public Module Program
 
     <STAThread>
     Public Sub Main()
+        StartLog("시작")
         Try
             MainCore()
         Catch ex As Exception
@@ -365,6 +366,12 @@ Public Module AppGlobals
         Return String.Equals(a, b, StringComparison.OrdinalIgnoreCase)
     End Function
 
+    '목록의 한 줄이 고른 항목과 같은 줄인지 확인. 대소문자, 앞뒤 빈 칸, 끝의 "\" 는 가리지 않고,
+    '* ? [ # 같은 글자도 와일드카드가 아닌 글자 그대로 비교한다.
+    Public Function [Like](ByVal item As String, ByVal line As String) As Boolean
+        Return EqualsText(TrimEndBackslash(item.Trim()), TrimEndBackslash(line.Trim()))
+    End Function
+
     '폴더 경로 끝의 "\"를 뺀다.
     Public Function TrimEndBackslash(ByVal s As String) As String
         If s IsNot Nothing AndAlso s.EndsWith("\", StringComparison.Ordinal) Then Return s.Substring(0, s.Length - 1)
@@ -401,8 +408,8 @@ Public Module AppGlobals
 
         ' The trailing backslash keeps "C:\Data2" from counting as inside "C:\Data"; equal paths
         ' still match.
-        Dim c As String = TrimEndBackslash(child) & "\"
-        Dim p As String = TrimEndBackslash(parent) & "\"
+        Dim c As String = TrimEndBackslash(child.Replace("/"c, "\"c)) & "\"
+        Dim p As String = TrimEndBackslash(parent.Replace("/"c, "\"c)) & "\"
         Return c.StartsWith(p, StringComparison.OrdinalIgnoreCase)
     End Function
 

@@ -77,7 +77,8 @@ Public Module ShellIcons
                 srcBmp.Dispose()
                 Return bmp
             End Using
-        Catch ex As Exception When TypeOf ex Is ExternalException OrElse TypeOf ex Is ArgumentException
+        Catch ex As Exception When TypeOf ex Is ExternalException OrElse TypeOf ex Is ArgumentException OrElse
+                                   TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
             Return Nothing
         Finally
             ' Runs on every path, including the early returns inside Try, so the shell icon handle
@@ -116,7 +117,8 @@ Public Module ShellIcons
                 srcBmp.Dispose()
                 Return Nothing
             End Using
-        Catch ex As Exception When TypeOf ex Is ExternalException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is EntryPointNotFoundException
+        Catch ex As Exception When TypeOf ex Is ExternalException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is EntryPointNotFoundException OrElse
+                                   TypeOf ex Is DllNotFoundException
             Return Nothing
         Finally
             If hLarge <> IntPtr.Zero Then DestroyIcon(hLarge)

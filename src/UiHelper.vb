@@ -54,6 +54,42 @@ Public Module UiHelper
         End Using
     End Function
 
+    ' Control.DeviceDpi 를 읽을 수 없는 런타임(Mono)에서 한 번 읽어 둔 Graphics 의 DPI.
+    Private _graphicsDpi As Integer
+
+    '컨트롤의 DPI. Control.DeviceDpi 가 없으면 컨트롤 Graphics 의 DpiX 를 쓴다.
+    Public Function DeviceDpiOf(c As Control) As Integer
+        If _graphicsDpi = 0 Then
+            Try
+                Return ControlDeviceDpi(c)
+            Catch ex As MissingMethodException
+                Using g = c.CreateGraphics
+                    _graphicsDpi = CInt(g.DpiX)
+                End Using
+            End Try
+        End If
+        Return _graphicsDpi
+    End Function
+
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Function ControlDeviceDpi(c As Control) As Integer
+        Return c.DeviceDpi
+    End Function
+
+    '배율이 바뀌면(Form.DpiChanged) handler 를 부른다. 그 이벤트가 없는 런타임(Mono)에서는 걸지 않는다.
+    Public Sub OnDpiChanged(f As Form, handler As Action)
+        Try
+            HookDpiChanged(f, handler)
+        Catch ex As MissingMethodException
+        Catch ex As TypeLoadException
+        End Try
+    End Sub
+
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Sub HookDpiChanged(f As Form, handler As Action)
+        AddHandler f.DpiChanged, Sub() handler()
+    End Sub
+
     '//화면 Center 로 이동
     Public Sub SetFormCenter(child As Form, Optional owner As Form = Nothing)
         Dim target As Rectangle = Screen.FromControl(If(owner Is Nothing, child, owner)).WorkingArea

@@ -68,7 +68,12 @@ Public Module Win11Theme
         ' Without a handle the result is 0, so the focus ring and accelerator underlines are
         ' treated as shown.
         If Not c.IsHandleCreated Then Return 0
-        Return SendMessage(c.Handle, WM_QUERYUISTATE, IntPtr.Zero, IntPtr.Zero).ToInt32()
+        Try
+            Return SendMessage(c.Handle, WM_QUERYUISTATE, IntPtr.Zero, IntPtr.Zero).ToInt32()
+        Catch ex As DllNotFoundException
+        Catch ex As EntryPointNotFoundException
+        End Try
+        Return 0
     End Function
 
     Public Sub Apply(f As Form)
@@ -90,7 +95,7 @@ Public Module Win11Theme
             f.ContextMenuStrip.RenderMode = ToolStripRenderMode.ManagerRenderMode
         End If
         ' 다른 모니터로 창이 이동해 DPI가 바뀌면 DPI 의존 단위(높이·폭)를 새 DPI로 재계산
-        AddHandler f.DpiChanged, Sub() If f.IsHandleCreated Then f.BeginInvoke(New Action(Sub() RefreshForDpi(f)))
+        UiHelper.OnDpiChanged(f, Sub() If f.IsHandleCreated Then f.BeginInvoke(New Action(Sub() RefreshForDpi(f))))
     End Sub
 
     ''' <summary>
@@ -116,7 +121,7 @@ Public Module Win11Theme
             Dim base As Object = Nothing
             If ColumnBase.TryGetValue(col, base) Then
                 ' Example: a logical width of 120 at 144 DPI gives 180, and at 96 DPI stays 120.
-                col.Width = CInt(CInt(base) * lv.DeviceDpi / 96.0)
+                col.Width = CInt(CInt(base) * UiHelper.DeviceDpiOf(lv) / 96.0)
             End If
         Next
     End Sub
@@ -229,7 +234,7 @@ Public Module Win11Theme
     ' 호출돼 ItemHeight를 현재 DPI에 맞게 다시 설정하므로, 창이 다른 화면으로 이동해도
     ' 글자가 잘리지 않는다.
     Private Sub ModernList(c As Control)
-        Dim f As Double = c.DeviceDpi / 96.0
+        Dim f As Double = UiHelper.DeviceDpiOf(c) / 96.0
         If TypeOf c Is TreeView Then
             Dim tv As TreeView = CType(c, TreeView)
             tv.ShowLines = False
@@ -472,7 +477,7 @@ Public Module Win11Theme
         ' The half-pixel inset keeps the 1px outline inside the client area.
         Dim rect As New RectangleF(0.5F, 0.5F, b.Width - 1.0F, b.Height - 1.0F)
         ' 라운드 반지름은 DPI에 맞춰 키우고, 채움/테두리/포커스 경로에서 공통으로 쓴다.
-        Dim radius As Integer = Math.Max(CornerRadius, CInt(CornerRadius * b.DeviceDpi / 96.0))
+        Dim radius As Integer = Math.Max(CornerRadius, CInt(CornerRadius * UiHelper.DeviceDpiOf(b) / 96.0))
         Using path As GraphicsPath = RoundRect(rect, radius)
             Using br As New SolidBrush(fill)
                 g.FillPath(br, path)

@@ -326,6 +326,18 @@ Public Class frmCopyProcess
         _fontLink = Nothing
     End Sub
 
+    ' 전체 검사(스캔)가 끝나면 백업할 폴더·파일 수와 전체 용량을 작업 기록에 보인다.
+    Public Sub ShowTotals(folderCount As Long, fileCount As Long, totalBytes As Long)
+        AppendStatus(String.Format("검사 완료 : 폴더 {0:#,##0}개 · 파일 {1:#,##0}개 · {2:#,##0.0} MB", folderCount, fileCount, totalBytes / 1048576.0), LogKind.KeyValue)
+    End Sub
+
+    ' Control.DeviceDpi 가 없는 런타임(Mono)에서도 화면 배율을 읽는다.
+    Private Shadows ReadOnly Property DeviceDpi As Integer
+        Get
+            Return UiHelper.DeviceDpiOf(Me)
+        End Get
+    End Property
+
     Private Sub lblHome_Click(sender As Object, e As EventArgs) Handles imgHome.Click, lblHome.Click
         WebHelper.NavigateUrl("https://www.nurijangbu.example/", "")
     End Sub

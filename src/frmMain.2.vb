@@ -4,9 +4,6 @@ Imports System.Runtime.InteropServices
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    ' 메인 창 좌측 하단 기본 안내 문구 (앗!백업 소개).
-    Private Const DefaultStatus As String = ("앗!백업 - 평소 백업은 아무리 강조해도 지나치지 않습니다 !!")
-
     ' 자료파일 목록에서 사용하는 작은 아이콘 목록.
 
     ' 백업이 끝난 뒤 창을 닫을지 여부.
@@ -18,10 +15,6 @@ Partial Public Class frmMain
     Private WithEvents mnuShare As System.Windows.Forms.ToolStripMenuItem
 
     ' 속도 계산 구간(초).
-
-    <DllImport("user32.dll", EntryPoint:="SendMessageW")>
-    Private Shared Function SendMessagePtr(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
-    End Function
 
     ' --- 안내 탭 내용 ---
 
@@ -506,8 +499,12 @@ Partial Public Class frmMain
         Dim setTreeDouble As Action = Sub()
             ' For TVM_SETEXTENDEDSTYLE, wParam is the mask of styles to change and lParam the new
             ' values. Passing the same bit in both turns only double buffering on.
-            SendMessagePtr(tvFolder.Handle, TVM_SETEXTENDEDSTYLE,
-                           New IntPtr(TVS_EX_DOUBLEBUFFER), New IntPtr(TVS_EX_DOUBLEBUFFER))
+            Try
+                SendMessagePtr(tvFolder.Handle, TVM_SETEXTENDEDSTYLE,
+                               New IntPtr(TVS_EX_DOUBLEBUFFER), New IntPtr(TVS_EX_DOUBLEBUFFER))
+            Catch ex As DllNotFoundException
+            Catch ex As EntryPointNotFoundException
+            End Try
         End Sub
         If tvFolder.IsHandleCreated Then setTreeDouble()
         ' A recreated handle loses the extended style, so it is set again on every HandleCreated.

@@ -530,4 +530,54 @@ Partial Public Class frmMain
             End If
         End If
     End Sub
+    ''' <summary>
+    ''' 안내 탭을 위에서 아래로 놓는다: 제목, 부제목, (사용방법 탭이면) 지난 백업 카드, 그리고 항목마다
+    ''' 배지, 아이콘, 제목, 본문. 글은 패널 폭에 맞춰 줄을 바꾸고, 카드 폭을 돌려준다.
+    ''' </summary>
+    Private Function LayoutGuidePanel(pnl As Panel, titleLabel As Label, subtitleLabel As Label, blocks As List(Of GuideBlock)) As Integer
+        Dim padX As Integer = Dpi(28)
+        ' Locations are offset by the scroll position, so a scrolled panel still lays out from its top.
+        Dim top As Integer = pnl.AutoScrollPosition.Y
+        Dim width As Integer = Math.Max(Dpi(260), pnl.ClientSize.Width - padX * 2)
+        Dim y As Integer = top + Dpi(24)
+        titleLabel.MaximumSize = New Size(width, 0)
+        titleLabel.Location = New Point(padX, y)
+        y += titleLabel.Height + Dpi(4)
+        subtitleLabel.MaximumSize = New Size(width, 0)
+        subtitleLabel.Location = New Point(padX + Dpi(2), y)
+        y += subtitleLabel.Height + Dpi(20)
+
+        ' 지난 백업 카드: BuildLastBackupCard 가 줄 목록을 Tag 에 둔 패널.
+        Dim card As Panel = pnl.Controls.OfType(Of Panel)().FirstOrDefault(Function(p) TypeOf p.Tag Is List(Of Control))
+        If card IsNot Nothing Then
+            LayoutLastBackupCard(card, width)
+            card.Location = New Point(padX, y)
+            y += card.Height + Dpi(24)
+        End If
+
+        For Each gb As GuideBlock In blocks
+            ' 본문은 배지 오른쪽, 제목은 아이콘이 있으면 그 오른쪽에서 시작한다.
+            Dim bodyX As Integer = padX + gb.Badge.Width + Dpi(14)
+            Dim titleX As Integer = bodyX
+            gb.Badge.Location = New Point(padX, y)
+            If gb.Icon IsNot Nothing Then
+                gb.Icon.Location = New Point(bodyX, y + (gb.Badge.Height - gb.Icon.Height) \ 2)
+                titleX += gb.Icon.Width + Dpi(8)
+            End If
+            gb.Title.MaximumSize = New Size(Math.Max(Dpi(80), padX + width - titleX), 0)
+            gb.Title.Location = New Point(titleX, y + Math.Max(0, (gb.Badge.Height - gb.Title.Height) \ 2))
+            gb.Body.MaximumSize = New Size(Math.Max(Dpi(80), padX + width - bodyX), 0)
+            gb.Body.Location = New Point(bodyX, Math.Max(gb.Title.Bottom, gb.Badge.Bottom - Dpi(4)) + Dpi(4))
+            y = Math.Max(gb.Badge.Bottom, gb.Body.Bottom) + Dpi(22)
+        Next
+        pnl.AutoScrollMargin = New Size(0, Dpi(8))
+        Return width
+    End Function
+
+    ' 지난 백업 카드 윗변의 색 띠
+    Private _headerBrush As Brush
+    Private Function HeaderBrush() As Brush
+        If _headerBrush Is Nothing Then _headerBrush = New SolidBrush(_guideNavy)
+        Return _headerBrush
+    End Function
 End Class ' frmMain

@@ -5,8 +5,6 @@ Partial Public Class frmMain
 
 #Region "VARIABLES"
 
-    '숨겨진 최상위 폴더
-    Private ReadOnly Property FirstNode As TreeNode
 
 #End Region
 
@@ -547,7 +545,7 @@ Partial Public Class frmMain
         Dim t = AppGlobals.TrimEndBackslash(p.Trim())
         ' "C:" passes, and so does a bare ":". A UNC path passes when it has at most two parts
         ' after "\\", e.g. "\\server" or "\\server\share".
-        If t.Length <= 2 AndAlso t.EndsWith(":", StringComparison.Ordinal) Then Return True
+        If t.Length <= 2 AndAlso t.EndsWith(":", StringComparison.Ordinal) OrElse t = "/" Then Return True
         If t.StartsWith("\\", StringComparison.Ordinal) AndAlso
            t.Substring(2).Split(New Char() {"\"c}, StringSplitOptions.RemoveEmptyEntries).Length <= 2 Then Return True 'UNC \\서버\공유 루트
         Return False

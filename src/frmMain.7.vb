@@ -180,7 +180,7 @@ Partial Public Class frmMain
         If xRoot.Length = 2 Then '드라이브 루트인 경우 
             xFolderName = "_root_" & xRoot.Substring(0, 1)
         Else
-            xFolderName = xRoot.Substring(xRoot.LastIndexOf("\"c) + 1)
+            xFolderName = xRoot.Substring(xRoot.LastIndexOfAny({"\"c, "/"c}) + 1)
         End If
 
         ' Roots such as D:\Docs and E:\Docs share a last folder name. The fallbacks are the node

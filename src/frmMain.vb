@@ -163,7 +163,15 @@ Partial Public Class frmMain
 
     Public Sub New()
         InitializeComponent()
+        UiHelper.OnDpiChanged(Me, Sub() frmMain_DpiChanged(Me, EventArgs.Empty))
     End Sub
+
+    ' Control.DeviceDpi 가 없는 런타임(Mono)에서도 화면 배율을 읽는다.
+    Private Shadows ReadOnly Property DeviceDpi As Integer
+        Get
+            Return UiHelper.DeviceDpiOf(Me)
+        End Get
+    End Property
 
     Public Property OnCopy() As Boolean
         Get
@@ -473,7 +481,7 @@ Partial Public Class frmMain
         lvFile_Resize(lvFile, EventArgs.Empty)
     End Sub
 
-    Private Sub frmMain_DpiChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.DpiChangedEventArgs) Handles MyBase.DpiChanged
+    Private Sub frmMain_DpiChanged(ByVal sender As Object, ByVal e As EventArgs)
         ' DpiChanged is raised while the DPI message is still being handled, so the refresh is
         ' posted to run once that handling returns. BeginInvoke needs a window handle, which is
         ' why the call is skipped before the handle exists.

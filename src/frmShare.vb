@@ -113,6 +113,7 @@ Partial Public Class frmShare
 
     Private Sub frmShare_Load(sender As Object, e As EventArgs) Handles Me.Load
         Icon = UiHelper.LoadIcon("App.ico", 0)
+        UiHelper.OnDpiChanged(Me, Sub() frmShare_DpiChanged(Me, EventArgs.Empty))
         Win11Theme.MarkAccent(cmdCopy, _navy)
         Win11Theme.Apply(Me)
         ' Runs in Load, after autoscaling has sized picQr.
@@ -135,7 +136,7 @@ Partial Public Class frmShare
         old?.Dispose()
     End Sub
 
-    Private Sub frmShare_DpiChanged(sender As Object, e As DpiChangedEventArgs) Handles Me.DpiChanged
+    Private Sub frmShare_DpiChanged(sender As Object, e As EventArgs)
         ' Deferred so it runs after the DPI rescale has resized picQr. BeginInvoke needs a window
         ' handle, hence the check.
         If IsHandleCreated Then BeginInvoke(New Action(AddressOf MakeQr))
