@@ -30,14 +30,23 @@ Public Class NoCheckTreeView
     End Sub
 
     Protected Overrides Sub OnDrawNode(e As DrawTreeNodeEventArgs)
-        e.DrawDefault = True
         If CheckBoxes AndAlso _noCheck.Contains(e.Node) AndAlso Not e.Bounds.IsEmpty Then
-            ' 체크박스는 노드 그림(이미지 + 3) 바로 왼쪽의 16 칸에 있다.
+            ' 체크박스는 노드 그림(이미지 폭 + 3) 바로 왼쪽의 20 칸 안에 있다.
             Dim imageWidth As Integer = If(ImageList Is Nothing, 0, ImageList.ImageSize.Width + 3)
-            Dim back As Color = If(e.Node.IsSelected AndAlso FullRowSelect, If(Focused, SystemColors.Highlight, SystemColors.Control), BackColor)
-            Using br As New SolidBrush(back)
-                e.Graphics.FillRectangle(br, e.Bounds.Left - imageWidth - 16, e.Bounds.Top, 16, e.Bounds.Height)
+            Using br As New SolidBrush(BackColor)
+                e.Graphics.FillRectangle(br, e.Bounds.Left - imageWidth - 20, e.Bounds.Top, 20, e.Bounds.Height)
             End Using
+        End If
+        ' 선택된 노드는 글자 칸을 선택 색으로 칠하고 글자를 직접 쓴다.
+        e.DrawDefault = Not e.Node.IsSelected
+        If e.Node.IsSelected AndAlso Not e.Bounds.IsEmpty Then
+            Dim back As Color = If(Focused, SystemColors.Highlight, SystemColors.Control)
+            Dim fore As Color = If(Focused, SystemColors.HighlightText, SystemColors.ControlText)
+            Using br As New SolidBrush(back)
+                e.Graphics.FillRectangle(br, e.Bounds)
+            End Using
+            TextRenderer.DrawText(e.Graphics, e.Node.Text, If(e.Node.NodeFont, Font), e.Bounds, fore,
+                                  TextFormatFlags.VerticalCenter Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPrefix)
         End If
         MyBase.OnDrawNode(e)
     End Sub
