@@ -84,12 +84,15 @@ Public Module AutoUpdate
     Public Sub WaitForPreviousInstance(args As String())
         Dim pid As Integer
         If Not Integer.TryParse(ArgValue(args, WaitPidArg), pid) Then Return
+        ' 내가 시작하지 않은 프로세스는 WaitForExit 로 기다릴 수 없는 곳(Mono)이 있어, 없어질 때까지 살펴본다.
+        Dim clock As Stopwatch = Stopwatch.StartNew()
         Try
-            Using p As Process = Process.GetProcessById(pid)
-                p.WaitForExit(30000)
-            End Using
+            While clock.ElapsedMilliseconds < 30000
+                Process.GetProcessById(pid).Dispose()
+                Threading.Thread.Sleep(200)
+            End While
         Catch ex As ArgumentException
-            ' 이미 끝났다.
+            ' 끝났다.
         End Try
     End Sub
 

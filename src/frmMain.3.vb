@@ -566,13 +566,20 @@ Partial Public Class frmMain
             End If
             gb.Title.MaximumSize = New Size(Math.Max(Dpi(80), padX + width - titleX), 0)
             gb.Title.Location = New Point(titleX, y + Math.Max(0, (gb.Badge.Height - gb.Title.Height) \ 2))
-            gb.Body.MaximumSize = New Size(Math.Max(Dpi(80), padX + width - bodyX), 0)
+            FitLabel(gb.Body, Math.Max(Dpi(80), padX + width - bodyX))
             gb.Body.Location = New Point(bodyX, Math.Max(gb.Title.Bottom, gb.Badge.Bottom - Dpi(4)) + Dpi(4))
             y = Math.Max(gb.Badge.Bottom, gb.Body.Bottom) + Dpi(22)
         Next
         pnl.AutoScrollMargin = New Size(0, Dpi(8))
         Return width
     End Function
+
+    ' 라벨을 폭에 맞춰 줄을 바꾼 크기로 맞춘다(AutoSize 라벨의 MaximumSize 를 줄바꿈에 쓰지 않는 런타임도 있다).
+    Private Shared Sub FitLabel(lb As Label, maxWidth As Integer)
+        Dim wrapped As Size = TextRenderer.MeasureText(lb.Text, lb.Font, New Size(maxWidth, Integer.MaxValue), TextFormatFlags.WordBreak)
+        lb.AutoSize = False
+        lb.Size = New Size(maxWidth, wrapped.Height + 2)
+    End Sub
 
     ' 지난 백업 카드 윗변의 색 띠
     Private _headerBrush As Brush
