@@ -29,6 +29,8 @@ Retry:
             ' HttpWebRequest.Timeout does not apply to async calls, so the race against a delay
             ' enforces it. Getting the response and reading the body each get the full timeout.
             If Await Task.WhenAny(resTask, Task.Delay(req.Timeout)).ConfigureAwait(True) IsNot resTask Then
+                '중단한 요청의 실패는 여기서 받아 둔다(받지 않으면 오류 기록에 남는다).
+                Dim abandoned As Task = resTask.ContinueWith(Function(t) t.Exception, TaskContinuationOptions.OnlyOnFaulted)
                 req.Abort() : Return String.Empty
             End If
 
@@ -36,6 +38,7 @@ Retry:
                 Using sr As New StreamReader(stream, System.Text.Encoding.Default)
                     Dim textTask = sr.ReadToEndAsync
                     If Await Task.WhenAny(textTask, Task.Delay(req.Timeout)).ConfigureAwait(True) IsNot textTask Then
+                        Dim abandoned As Task = textTask.ContinueWith(Function(t) t.Exception, TaskContinuationOptions.OnlyOnFaulted)
                         req.Abort() : Return String.Empty
                     End If
                     Return Await textTask.ConfigureAwait(True)  '//텍스트 반환

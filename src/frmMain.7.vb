@@ -285,7 +285,7 @@ Partial Public Class frmMain
             If IsDisposed Then Exit Sub
 
             If result = AutoUpdate.CheckResult.Failed Then
-                ShowUpdateNotice(Nothing, 0)
+                If manual Then ShowUpdateNotice(Nothing, 0)   ' 조용한 확인은 아무것도 띄우지 않았으므로 지금 안내(업데이트 완료 등)를 그대로 둔다.
                 If manual Then Info("지금은 업데이트를 확인할 수 없습니다. 인터넷 연결을 확인한 뒤 나중에 다시 시도하십시오.")
                 Exit Sub
             End If
@@ -293,7 +293,7 @@ Partial Public Class frmMain
             ' Because OrElse short-circuits, update.NothingToDo is read only when a newer version
             ' was reported.
             If result = AutoUpdate.CheckResult.NoUpdate OrElse update.NothingToDo Then
-                ShowUpdateNotice(Nothing, 0)
+                If manual Then ShowUpdateNotice(Nothing, 0)
                 If manual Then Info($"최신 버전입니다. (현재 버전 {AppGlobals.GetVersionString()})")
                 Exit Sub
             End If
