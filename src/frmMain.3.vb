@@ -550,6 +550,10 @@ Partial Public Class frmMain
         ' 지난 백업 카드: BuildLastBackupCard 가 줄 목록을 Tag 에 둔 패널.
         Dim card As Panel = pnl.Controls.OfType(Of Panel)().FirstOrDefault(Function(p) TypeOf p.Tag Is List(Of Control))
         If card IsNot Nothing Then
+            ' 카드 안의 줄은 LayoutLastBackupCard 의 좌우 여백(24)을 뺀 폭에서 줄을 바꾼다.
+            For Each ln As Label In CType(card.Tag, List(Of Control)).OfType(Of Label)()
+                FitLabel(ln, width - Dpi(24) * 2)
+            Next
             LayoutLastBackupCard(card, width)
             card.Location = New Point(padX, y)
             y += card.Height + Dpi(24)
