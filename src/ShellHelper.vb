@@ -10,9 +10,9 @@ Public Module ShellHelper
         End Using
     End Function
 
-    '폴더를 탐색기(explorer.exe)로 연다.
+    '폴더를 탐색기(explorer.exe)로 연다. 끝의 \ 는 닫는 따옴표를 글자로 만들므로 뗀다.
     Public Sub RunExplorer(folderPath As String)
-        StartProgram("explorer.exe", """" & folderPath & """")
+        StartProgram("explorer.exe", """" & AppGlobals.TrimEndBackslash(folderPath) & """")
     End Sub
 
     '컴퓨터를 끈다. force 면 열려 있는 프로그램을 기다리지 않고 닫는다.

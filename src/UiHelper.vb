@@ -90,6 +90,13 @@ Public Module UiHelper
         AddHandler f.DpiChanged, Sub() handler()
     End Sub
 
+    ' 라벨을 폭에 맞춰 줄을 바꾼 크기로 맞춘다(AutoSize 라벨의 MaximumSize 를 줄바꿈에 쓰지 않는 런타임도 있다).
+    Public Sub FitLabel(lb As Label, maxWidth As Integer)
+        Dim wrapped As Size = TextRenderer.MeasureText(lb.Text, lb.Font, New Size(maxWidth, Integer.MaxValue), TextFormatFlags.WordBreak)
+        lb.AutoSize = False
+        lb.Size = New Size(maxWidth, wrapped.Height + 2)
+    End Sub
+
     '//화면 Center 로 이동
     Public Sub SetFormCenter(child As Form, Optional owner As Form = Nothing)
         Dim target As Rectangle = Screen.FromControl(If(owner Is Nothing, child, owner)).WorkingArea

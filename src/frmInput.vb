@@ -47,6 +47,7 @@ Partial Public Class frmInput
     Private Sub frmInput_Load(sender As Object, e As EventArgs) Handles Me.Load
         Icon = UiHelper.LoadIcon("App.ico", 0)
         ' 안내 글이 여러 줄이면 입력 칸과 단추를 그만큼 아래로 내린다.
+        UiHelper.FitLabel(lblPrompt, lblPrompt.MaximumSize.Width)
         txtValue.Top = lblPrompt.Bottom + 12
         cmdOK.Top = txtValue.Bottom + 14
         cmdCancel.Top = cmdOK.Top

@@ -433,11 +433,13 @@ Partial Public Class frmMain
             Dim addDefault = Sub(key As String, Title As String, Chk As Boolean, BookMark As Boolean)
                                  ' Missing or empty folders are skipped, as are keys already under
                                  ' the parent. The check state is read from a settings section
-                                 ' named by the path, with Chk as the default.
+                                 ' named by the path, with Chk as the default. For a user of an
+                                 ' earlier version a new item is stored unchecked first.
                                  If key.Length = 0 OrElse Not Directory.Exists(key) OrElse ParentNode.Nodes.ContainsKey(key) Then
                                      Exit Sub
                                  End If
                                  Dim c As TreeNode = AddNode(ParentNode.Nodes, key, Title, "closedfolder", "openfolder")
+                                 If PersistChecks AndAlso SettingsStore.GetConfig(key, "Check", "").Length = 0 Then SettingsStore.SetConfig(key, "Check", False)
                                  c.Checked = SettingsStore.GetConfigBool(key, "Check", Chk)
                                  If BookMark Then
                                      c.ForeColor = Color.CornflowerBlue
@@ -552,7 +554,7 @@ Partial Public Class frmMain
         If card IsNot Nothing Then
             ' 카드 안의 줄은 LayoutLastBackupCard 의 좌우 여백(24)을 뺀 폭에서 줄을 바꾼다.
             For Each ln As Label In CType(card.Tag, List(Of Control)).OfType(Of Label)()
-                FitLabel(ln, width - Dpi(24) * 2)
+                UiHelper.FitLabel(ln, width - Dpi(24) * 2)
             Next
             LayoutLastBackupCard(card, width)
             card.Location = New Point(padX, y)
@@ -570,20 +572,13 @@ Partial Public Class frmMain
             End If
             gb.Title.MaximumSize = New Size(Math.Max(Dpi(80), padX + width - titleX), 0)
             gb.Title.Location = New Point(titleX, y + Math.Max(0, (gb.Badge.Height - gb.Title.Height) \ 2))
-            FitLabel(gb.Body, Math.Max(Dpi(80), padX + width - bodyX))
+            UiHelper.FitLabel(gb.Body, Math.Max(Dpi(80), padX + width - bodyX))
             gb.Body.Location = New Point(bodyX, Math.Max(gb.Title.Bottom, gb.Badge.Bottom - Dpi(4)) + Dpi(4))
             y = Math.Max(gb.Badge.Bottom, gb.Body.Bottom) + Dpi(22)
         Next
         pnl.AutoScrollMargin = New Size(0, Dpi(8))
         Return width
     End Function
-
-    ' 라벨을 폭에 맞춰 줄을 바꾼 크기로 맞춘다(AutoSize 라벨의 MaximumSize 를 줄바꿈에 쓰지 않는 런타임도 있다).
-    Private Shared Sub FitLabel(lb As Label, maxWidth As Integer)
-        Dim wrapped As Size = TextRenderer.MeasureText(lb.Text, lb.Font, New Size(maxWidth, Integer.MaxValue), TextFormatFlags.WordBreak)
-        lb.AutoSize = False
-        lb.Size = New Size(maxWidth, wrapped.Height + 2)
-    End Sub
 
     ' 지난 백업 카드 윗변의 색 띠
     Private _headerBrush As Brush

@@ -343,6 +343,7 @@ Partial Public Class frmMain
             Dim di As System.IO.FileSystemInfo
             For Each di In BackupEngine.SafeEnumerate(cPath)
                 If (di.Attributes And System.IO.FileAttributes.Directory) = System.IO.FileAttributes.Directory Then
+                    If DirCount > 200 Then Continue For
                     Dim fullPath As String = cPath & di.Name
                     Dim iconKey = If(isExceptZone OrElse ExceptRules.IsInExceptList(fullPath, AppGlobals.ExceptFolder),
                                      "exceptfolder", "closedfolder") 'parent exception! icon
@@ -355,8 +356,7 @@ Partial Public Class frmMain
                     End If
                     DirCount += 1
                     ' The check runs after the count goes up, so 201 folders are shown and then a
-                    ' nameless placeholder. Exit For also stops listing the files that come later
-                    ' in the enumeration.
+                    ' nameless placeholder. Later folders are skipped above; files are still listed.
                     If DirCount > 200 Then
                         ' The empty Name makes NodeClick clear the list and makes ConfirmOverlap
                         ' and RemoveFolder skip this node.
@@ -365,7 +365,6 @@ Partial Public Class frmMain
                             "이하 폴더 표시 생략....", "closedfolder", Nothing)
                         dmyNode.ForeColor = System.Drawing.Color.Blue
                         tvFolder.HideCheckBox(dmyNode)
-                        Exit For
                     End If
                 Else
                     If loadFiles Then

@@ -227,7 +227,7 @@ Partial Public Class frmMain
 
         '엔진에는 단일파일이라도 디렉토리 경로로 전달한다.
         Await _engine.RunRootAsync(xRoot, xNewRoot,
-                                   AppGlobals.ExceptFolder, AppGlobals.ExceptFile, Sub(msg) SetCopyActivity(cf, msg),
+                                   AppGlobals.ExceptFolder, AppGlobals.ExceptFile, Sub(msg) cf.AppendStatus(vbCrLf & msg),
                                    xFilename)
 
         cf.AppendStatus(vbCrLf & "백업 완료 " & (If(_cancelSign, "(작업 중지됨)", "")))

@@ -116,6 +116,7 @@ Partial Public Class frmShare
         UiHelper.OnDpiChanged(Me, Sub() frmShare_DpiChanged(Me, EventArgs.Empty))
         Win11Theme.MarkAccent(cmdCopy, _navy)
         Win11Theme.Apply(Me)
+        UiHelper.FitLabel(lblSub, lblSub.MaximumSize.Width)
         ' Runs in Load, after autoscaling has sized picQr.
         MakeQr()
         ActiveControl = cmdCopy

@@ -43,6 +43,69 @@ Public Class ProgramJobTests
         End Try
     End Sub
 
+    ' NodeClick is what a click on a folder runs (tvFolder_NodeMouseClick).
+    Private Shared Sub ClickNode(main As frmMain, node As TreeNode)
+        GetType(frmMain).GetMethod("NodeClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(main, {node})
+    End Sub
+
+    <Fact>
+    Public Sub Browse_PastTwoHundredFolders_StopsAddingFoldersButListsEveryFile()
+        Using app As New TempAppFolder()
+            Dim big As String = Path.Combine(app.Root, "big")
+            For i As Integer = 1 To 20
+                app.MakeFile(Path.Combine("big", "f" & i & ".txt"), "x")
+            Next
+            For i As Integer = 1 To 300
+                Directory.CreateDirectory(Path.Combine(big, "d" & i))
+            Next
+            app.MakeFile("backup.lst", big)
+            AppGlobals.IsAdmin = True
+            Using main As New frmMain()
+                main.Show()
+                Dim node As TreeNode = main.tvFolder.Nodes(big)
+                ClickNode(main, node)
+                Assert.Equal(202, node.Nodes.Count)
+                Assert.Equal("이하 폴더 표시 생략....", node.Nodes(201).Text)
+                Assert.Equal(20, main.lvFile.Items.Count)
+                main.Close()
+            End Using
+        End Using
+    End Sub
+
+    Private Shared Function DesktopChecked() As Boolean
+        AppGlobals.IsAdmin = True
+        Using main As New frmMain()
+            main.Show()
+            Dim checked As Boolean = main.tvFolder.Nodes(0).Nodes.Cast(Of TreeNode)().First(Function(n) n.Text = "바탕화면").Checked
+            main.Close()
+            Return checked
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Start_NewDefaultItem_StaysUncheckedForAnEarlierUser()
+        Using app As New TempAppFolder()
+            Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Directory.CreateDirectory(Path.Combine(app.Root, "Desktop")).FullName)
+            Try
+                Assert.True(DesktopChecked())   ' a new user gets the item's default
+                Using earlier As New TempAppFolder()
+                    earlier.MakeFile("backup.lst", "/srv/없는 폴더")
+                    Assert.False(DesktopChecked())
+                    Assert.False(DesktopChecked())
+                End Using
+            Finally
+                Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Nothing)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Share_QrCodeReadsBackAsTheDownloadAddress()
+        Using bmp As System.Drawing.Bitmap = QrCode.Encode(frmShare.ShareUrl).ToBitmap(5, System.Drawing.Color.FromArgb(20, 28, 48))
+            Assert.Equal(frmShare.ShareUrl, New ZXing.BarcodeReader().Decode(bmp)?.Text)
+        End Using
+    End Sub
+
     Private Shared Function SortedNames(kind As String, column As Integer, descending As Boolean, rows As String()()) As String()
         Dim items As ListViewItem() = rows.Select(Function(r) New ListViewItem(r)).ToArray()
         Array.Sort(items, New ListViewSorter With {.Column = column, .Kind = kind, .Descending = descending})
