@@ -330,7 +330,7 @@ Public NotInheritable Class QrCode
             Next
         Next
         Dim total As Integer = Size * Size
-        score += (Math.Abs(dark * 20 - total * 10) + total - 1) \ (total * 10)
+        score += ((Math.Abs(dark * 20 - total * 10) + total - 1) \ total - 1) * 10
         Return score
     End Function
 

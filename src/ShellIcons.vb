@@ -21,7 +21,7 @@ Public Module ShellIcons
         Public szTypeName As String
     End Structure
 
-    Private Declare Unicode Function SHGetFileInfo Lib "shell32.dll" Alias "SHGetFileInfo" (
+    Private Declare Unicode Function SHGetFileInfo Lib "shell32.dll" Alias "SHGetFileInfoW" (
             pszPath As String, dwFileAttributes As Integer,
             ByRef psfi As SHFILEINFO, cbFileInfo As Integer, uFlags As Integer) As IntPtr
     Private Declare Function DestroyIcon Lib "user32.dll" (hIcon As IntPtr) As Boolean

@@ -26,7 +26,10 @@ Public Module UiHelper
 
     Public Function LoadBitmap(name As String, size As Integer) As Bitmap
         Dim icon = LoadIcon(name, size)
-        Return If(icon Is Nothing, Nothing, New Icon(icon, size, size).ToBitmap())
+        If icon Is Nothing Then Return Nothing
+        Using sized As New Icon(icon, size, size)
+            Return sized.ToBitmap()
+        End Using
     End Function
 
     Public Function LoadImage(name As String) As Image
@@ -128,12 +131,10 @@ Public Module UiHelper
         If frm.WindowState = FormWindowState.Minimized Then Exit Sub
 
         Dim t = TwipsPerPixel(frm)
-        ' Maximized forms save bounds only when IsDual, using the restore bounds; the maximized
-        ' flag is always written.
+        ' Maximized forms save the restore bounds, since SetFormPos deletes the stored bounds; the
+        ' maximized flag is always written.
         If frm.WindowState = FormWindowState.Maximized Then
-            If IsDual Then
-                SetConfig("FormPostion", keyName, Twips(frm.RestoreBounds, t))
-            End If
+            SetConfig("FormPostion", keyName, Twips(frm.RestoreBounds, t))
             SetConfig("FormPostion", keyName & "-IsMax", 1L)
         Else
             SetConfig("FormPostion", keyName & "-IsMax", 0L)

@@ -100,6 +100,12 @@ Partial Public Class frmMain
             e.Cancel = True
             Return
         End If
+        ' 새 버전의 시작을 기다리는 중이면, 시작 확인이나 되돌리기가 끝난 뒤 닫는다.
+        If _restartWaiting Then
+            _closeAfterRestart = True
+            e.Cancel = True
+            Return
+        End If
 
         ' The pending update is taken and cleared before it is applied, so it is applied at most
         ' once even if Close runs again.

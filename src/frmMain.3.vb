@@ -163,7 +163,9 @@ Partial Public Class frmMain
                                          ' Width and height are reduced by one so the right and
                                          ' bottom border edges fall inside the client area.
                                          Dim rc As New Rectangle(0, 0, pn.Width - 1, pn.Height - 1)
-                                         e.Graphics.FillRectangle(New SolidBrush(Color.FromArgb(245, 247, 250)), pn.ClientRectangle)
+                                         Using b As New SolidBrush(Color.FromArgb(245, 247, 250))
+                                             e.Graphics.FillRectangle(b, pn.ClientRectangle)
+                                         End Using
                                          e.Graphics.FillRectangle(HeaderBrush(), 0, 0, pn.Width, pady)
                                          Using p As New Pen(Color.FromArgb(216, 224, 236))
                                              e.Graphics.DrawRectangle(p, rc)

@@ -124,11 +124,12 @@ Partial Public Class frmMain
                 nm & "에 저장된 앗!백업 작업 로그 (로그 파일은 7일 경과 후 자동 삭제됨)" & vbCrLf & statusText)
             ' 오래된 로그 파일 자동 정리: 7일 경과 후 삭제.
             Dim patterns As New List(Of String)
-            ' Month prefixes from 31, 62 and 100 days back delete whole months of older logs; the
-            ' day loop below covers each single date from 7 through 31 days back. Both only match
-            ' because the log file name starts with the date.
+            ' Month prefixes from 38, 69 and 107 days back delete whole months of older logs: a month
+            ' that holds the day 38 days back ends at least 8 days ago, so no log of the last 7 days
+            ' is in it. The day loop below covers each single date from 7 through 31 days back.
+            ' Both only match because the log file name starts with the date.
             For Each days As Integer In {31, 62, 100}
-                patterns.Add(now.AddDays(-days).ToString("yyyy-MM-") & "*.txt")
+                patterns.Add(now.AddDays(-days - 7).ToString("yyyy-MM-") & "*.txt")
             Next
             For days As Integer = 7 To 31
                 patterns.Add(now.AddDays(-days).ToString("yyyy-MM-dd") & "*.txt") ' 7~31일 경과한 날짜의 파일을 삭제 대상에 포함

@@ -16,10 +16,16 @@ Partial Public Class frmMain
                 Dim ok As Boolean
                 ' Disposing releases only the process handle; the started process keeps running.
                 Using p
-                    ok = Await Task.Run(Function() AutoUpdate.WaitForStarted(p, 20000))
+                    _restartWaiting = True
+                    Try
+                        ok = Await Task.Run(Function() AutoUpdate.WaitForStarted(p, 20000))
+                    Finally
+                        _restartWaiting = False
+                    End Try
                 End Using
-                ' The wait can last up to 20 seconds and the form may close meanwhile, so stop
-                ' before touching a disposed form.
+                ' The wait can last up to 20 seconds. A close asked meanwhile is put off until
+                ' here (FormClosing), so the rollback below still runs; the check guards a form
+                ' disposed some other way.
                 If IsDisposed Then Return
                 If ok Then
                     Close() '다음 버전의 프로그램을 시작시켰으니 본 프로그램은 종료된다.
@@ -28,6 +34,7 @@ Partial Public Class frmMain
                     _updateRestarting = False
                     ShowUpdateNotice(Nothing, 0)
                     If manual Then Info("새 버전이 시작하지 못해 원래 버전으로 되돌렸습니다. 나중에 다시 시도하십시오.")
+                    If _closeAfterRestart Then Close()
                 End If
             End If
         Else

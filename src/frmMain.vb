@@ -59,6 +59,9 @@ Partial Public Class frmMain
     Private Const SplitKey As String = "frmMain-Split"
     Private _updateBusy As Boolean
     Private _updateRestarting As Boolean
+    ' 새 버전의 시작을 기다리는 동안 True. 그 사이에 닫기를 누르면 _closeAfterRestart 로 미룬다.
+    Private _restartWaiting As Boolean
+    Private _closeAfterRestart As Boolean
     Private _pendingUpdate As AutoUpdate.UpdateInfo
     Private _updateNotice As String
     Private WithEvents _noticeTimer As New System.Windows.Forms.Timer()
