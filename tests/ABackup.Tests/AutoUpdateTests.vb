@@ -85,6 +85,31 @@ Public Class AutoUpdateTests
     End Sub
 
     <Fact>
+    Public Sub Update_CloseDuringTheStartWait_ClosesOnlyAfterTheRollback()
+        Using app As New TempAppFolder()
+            app.MakeFile("changed.dll", "old build")
+            app.MakeFile("Temp/update/changed.dll", "new build")
+            Dim update As New AutoUpdate.UpdateInfo With {.Version = "9999.0.0.1"}
+            update.Needed("changed.dll") = Sha("new build")
+            AppGlobals.IsAdmin = True
+            Using main As New frmMain()
+                main.Show()
+                ' The process started in place of the new version never leaves the start marker.
+                GetType(frmMain).GetMethod("ApplyAndRestart", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(main, {update, False})
+                main.Close()
+                Assert.False(main.IsDisposed)
+                Dim clock As Stopwatch = Stopwatch.StartNew()
+                While Not main.IsDisposed AndAlso clock.ElapsedMilliseconds < 30000
+                    Application.DoEvents()
+                    Threading.Thread.Sleep(50)
+                End While
+                Assert.True(main.IsDisposed)
+            End Using
+            Assert.Equal("old build", File.ReadAllText(Path.Combine(app.Root, "changed.dll")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Update_ReportsNoNewerVersion_AndUnreachableServer()
         Using app As New TempAppFolder()
             Dim update As AutoUpdate.UpdateInfo = Nothing
