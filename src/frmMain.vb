@@ -235,7 +235,7 @@ Partial Public Class frmMain
         ' keys into imlTV.
         InitImages()
 
-        Text = String.Format("{0} {1} -  평소 백업하는 습관이 쉽게 생기도록 해 주는 편리한 백업 프로그램 ^^", "앗!백업", AppGlobals.GetVersionString())
+        Text = String.Format("{0} {1} -  평소 백업하는 습관이 쉽게 생기도록 해 주는 편리한 백업 프로그램 ^^", AppGlobals.AppTitle, AppGlobals.GetVersionString())
 
         UiHelper.SetFormPos(Me, Name)
 
@@ -247,7 +247,7 @@ Partial Public Class frmMain
         End With
         ' The fallback text is shown when no backup has been recorded.
         lblLastBackup.Text = "마지막 백업일자 : " & SettingsStore.GetConfig("FullBackup", "LastBackup", "백업 기록 없슴")
-        lblLastBackup.ForeColor = System.Drawing.Color.FromArgb(CType(0, Byte), CType(128, Byte), CType(0, Byte))
+        lblLastBackup.ForeColor = System.Drawing.Color.FromArgb(0, 128, 0)
         ' 백업 경로 여유 공간(드라이브 빈 용량)을 하단 상태 칸에 표시
         CalcDiskSpace(txtDest.Text)
 
@@ -280,7 +280,7 @@ Partial Public Class frmMain
         SystemInfo.ShowFileExtension()
 
         ' 주 동작 버튼을 네이비로 강조합니다(흰색 글씨).
-        Win11Theme.MarkAccent(cmdBackUp, System.Drawing.Color.FromArgb(CType(30, System.Byte), CType(64, System.Byte), CType(124, System.Byte)))
+        Win11Theme.MarkAccent(cmdBackUp, System.Drawing.Color.FromArgb(30, 64, 124))
         cmdBackUp.ForeColor = System.Drawing.Color.White
 
         ' 현대적 화면(카드 배치·여백 포함) 후 Win11 전면 적용.
@@ -365,11 +365,10 @@ Partial Public Class frmMain
 
         ' 트리 — 시스템 폴더 아이콘(셸)을 받으면 그것을 쓰고,
         ' 받지 못할 때만 해당 .ico를 대체로 씁니다.
-        Dim _nms() As String = {"exceptfolder", "delfolder", "addfolder"}
-        For Each _s As String In _nms
+        For Each key As String In {"exceptfolder", "delfolder", "addfolder"}
             ' Each key matches its icon file name with a "tv_" prefix added, for example
             ' "addfolder" loads tv_addfolder.ico.
-            imlTV.Images.Add(_s, UiHelper.LoadBitmap("tv_" & _s & ".ico", sz))
+            imlTV.Images.Add(key, UiHelper.LoadBitmap("tv_" & key & ".ico", sz))
         Next
         ' A shell icon is used when one is returned; the bundled .ico is loaded only when the
         ' shell gives Nothing.
@@ -406,8 +405,7 @@ Partial Public Class frmMain
         mnuAddExceptFile.Image = UiHelper.LoadBitmap("res_exceptfile.ico", sz)
 
         ' 파일 리스트 열 너비도 배율에 맞춘다
-        Win11Theme.SetColumnWidths(lvFile, {CType(250, Integer), CType(80, Integer), _
-                                            CType(110, Integer), CType(190, Integer)})
+        Win11Theme.SetColumnWidths(lvFile, {250, 80, 110, 190})
         ' Called directly because changing column widths does not raise Resize, and the columns
         ' still need to fill the list.
         lvFile_Resize(lvFile, EventArgs.Empty)
@@ -427,23 +425,23 @@ Partial Public Class frmMain
         lvFile.BeginUpdate()
         Try
             ' 목록을 비우기 전에, 트리가 쓰고 있는 경로별 셸 아이콘 키를 모아 둔다.
-            Dim _shellKeys As New HashSet(Of String)(System.StringComparer.OrdinalIgnoreCase)
+            Dim shellKeys As New HashSet(Of String)(System.StringComparer.OrdinalIgnoreCase)
             ' Tree nodes keep only image keys. Keys starting with "s:" point to per-path shell
             ' icons, and LoadScaledImages clears those images, so the keys are collected first to
             ' rebuild them afterwards.
-            For Each _n As TreeNode In AllTreeNodes(tvFolder.Nodes)
-                If _n.ImageKey.StartsWith("s:", System.StringComparison.Ordinal) Then _shellKeys.Add(_n.ImageKey)
-                If _n.SelectedImageKey.StartsWith("s:", System.StringComparison.Ordinal) Then _shellKeys.Add(_n.SelectedImageKey)
+            For Each node As TreeNode In AllTreeNodes(tvFolder.Nodes)
+                If node.ImageKey.StartsWith("s:", System.StringComparison.Ordinal) Then shellKeys.Add(node.ImageKey)
+                If node.SelectedImageKey.StartsWith("s:", System.StringComparison.Ordinal) Then shellKeys.Add(node.SelectedImageKey)
             Next
 
             ' 그림 재부착.
             LoadScaledImages()
 
             ' 시스템 폴더 아이콘은 새 배율로 다시 구해 둔다.
-            For Each _key As String In _shellKeys
+            For Each shellKey As String In shellKeys
                 ' Removes the two-character "s:" prefix to get the folder path back, then rebuilds
                 ' that shell icon at the new size.
-                PathIconKey(_key.Substring(2), "closedfolder")
+                PathIconKey(shellKey.Substring(2), "closedfolder")
             Next
 
             ' 같은 이미지 목록을 다시 물리면 변경을 건너뛰므로, 먼저 떼었다 다시 붙인다.
@@ -455,16 +453,16 @@ Partial Public Class frmMain
 
             ' 지금 보이는 파일의 아이콘 예산을 새 배율에 맞춰 다시 채운다
             _perFileBudget = PerFileIconBudget
-            For Each _lvFile As ListViewItem In lvFile.Items
-                Dim _key As String = _lvFile.ImageKey
+            For Each item As ListViewItem In lvFile.Items
+                Dim key As String = item.ImageKey
                 ' "e:" and "p:" keys are per-file icons and are worked out again from the item's
                 ' text and name. Fixed keys such as "file" or "exceptfile" are kept, because the
                 ' reloaded list already holds them.
-                If _key.StartsWith("e:", StringComparison.Ordinal) OrElse _key.StartsWith("p:", StringComparison.Ordinal) Then _key = FileIconKey(_lvFile.Text, _lvFile.Name)
+                If key.StartsWith("e:", StringComparison.Ordinal) OrElse key.StartsWith("p:", StringComparison.Ordinal) Then key = FileIconKey(item.Text, item.Name)
                 ' Clearing the key before putting it back makes the assignment a real change, so
                 ' the item picks up the new image.
-                _lvFile.ImageKey = String.Empty
-                _lvFile.ImageKey = _key
+                item.ImageKey = String.Empty
+                item.ImageKey = key
             Next
         Finally
             lvFile.EndUpdate()
