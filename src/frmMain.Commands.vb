@@ -4,19 +4,8 @@ Imports System.Runtime.InteropServices
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    ' 자료파일 목록에서 사용하는 작은 아이콘 목록.
-
-    ' 백업이 끝난 뒤 창을 닫을지 여부.
-    ' 아이콘 이미지를 만든 시점의 DPI.
-
-    ' 좌우 분할 위치를 저장할 설정 키.
-
     ' --- "지인에게 앗백업 소개하기" 메뉴 ---
     Private WithEvents mnuShare As System.Windows.Forms.ToolStripMenuItem
-
-    ' 속도 계산 구간(초).
-
-    ' --- 안내 탭 내용 ---
 
     ' =========================================================================
     ' 폼이 화면에 뜬 뒤, 분할 위치를 복원하고 포커스를 설정한 다음 업데이트를 확인한다.
@@ -382,12 +371,12 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub StatusLink_Click(sender As System.Object, e As System.EventArgs) Handles lblCompany.Click, lblHomeUrl.Click
-        WebHelper.NavigateUrl("https://www.vendor.example/", "")
+        WebHelper.NavigateUrl(AppGlobals.AppHome, "")
 
     End Sub
 
     Private Sub picBanner_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picBanner.Click
-        WebHelper.NavigateUrl("https://www.vendor.example/", "")
+        WebHelper.NavigateUrl(AppGlobals.AppHome, "")
     End Sub
 
     ' =========================================================================
@@ -471,15 +460,6 @@ Partial Public Class frmMain
         End If
 
     End Sub
-
-    ' =========================================================================
-    ' 설계 해상도(96 DPI 100%) 픽셀을 현재 DPI로 환산.
-    ' =========================================================================
-    Private Function Dpi(ByVal px As Integer) As Integer
-        ' Converts 96 DPI design pixels. For example, 10 px at 144 DPI gives 15. CInt rounds
-        ' halves to even.
-        Return CInt(px * Me.DeviceDpi / 96.0)
-    End Function
 
     ' 안내 화면용 글꼴 (pt 를 현재 DPI 의 픽셀 크기로)
     Private Function GuideFont(ByVal pt As Single, Optional ByVal style As FontStyle = FontStyle.Regular) As Font
@@ -689,7 +669,7 @@ Partial Public Class frmMain
 
     Private Sub SetupTabIcons()
         ' The icon is never smaller than 16 px. At 96 DPI it is 18 px.
-        Dim iconSize As Integer = Math.Max(16, Dpi(18))
+        Dim iconSize As Integer = Math.Max(16, DpiPx(18))
         Dim iml As New ImageList() With {.ColorDepth = ColorDepth.Depth32Bit, .ImageSize = New Size(iconSize, iconSize)}
         ' These keys must match the ImageKey values assigned below.
         iml.Images.Add("files", MakeTabIcon("files", iconSize))
@@ -700,7 +680,7 @@ Partial Public Class frmMain
         tabFiles.ImageKey = "files"
         tabHowTo.ImageKey = "howto"
         tabNews.ImageKey = "news"
-        tabRight.Padding = New Point(Dpi(10), Dpi(5))
+        tabRight.Padding = New Point(DpiPx(10), DpiPx(5))
     End Sub
 #End Region
 

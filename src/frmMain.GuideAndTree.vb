@@ -7,67 +7,66 @@ Partial Public Class frmMain
     ''' path (empty means no icon), title and body.
     ''' </summary>
     Private Sub BuildGuidePanel(pnl As Panel, header As String(), items As String()())
-        Dim ScrollPanel = pnl
-        ScrollPanel.SuspendLayout()
+        pnl.SuspendLayout()
         ' The list is copied first because disposing a control removes it from the collection
         ' being walked.
-        For Each c As Control In ScrollPanel.Controls.Cast(Of Control).ToList()
+        For Each c As Control In pnl.Controls.Cast(Of Control).ToList()
             c.Dispose()
         Next
         Dim blocks As New List(Of GuideBlock)()
-        Dim FirstLabel As New Label() With {.AutoSize = True, .Text = header(0), .ForeColor = _guideNavy, .Font = GuideFont(18.0F, FontStyle.Bold)}
-        Dim SecondLabel As New Label() With {.AutoSize = True, .Text = header(1), .ForeColor = _guideGray, .Font = GuideFont(10.5F, FontStyle.Regular)}
-        ScrollPanel.Controls.Add(FirstLabel)
-        ScrollPanel.Controls.Add(SecondLabel)
+        Dim titleLabel As New Label() With {.AutoSize = True, .Text = header(0), .ForeColor = _guideNavy, .Font = GuideFont(18.0F, FontStyle.Bold)}
+        Dim subtitleLabel As New Label() With {.AutoSize = True, .Text = header(1), .ForeColor = _guideGray, .Font = GuideFont(10.5F, FontStyle.Regular)}
+        pnl.Controls.Add(titleLabel)
+        pnl.Controls.Add(subtitleLabel)
         Dim LastBackupCard As Panel = Nothing
         ' Only the guide panel gets the last-backup card. It is laid out to the width returned by
         ' LayoutGuidePanel.
-        If ScrollPanel Is pnlHowTo Then
+        If pnl Is pnlHowTo Then
             LastBackupCard = BuildLastBackupCard()
-            ScrollPanel.Controls.Add(LastBackupCard)
+            pnl.Controls.Add(LastBackupCard)
         End If
-        Dim RowHeight As Integer = Dpi(30)
-        Dim IconSize As Integer = Dpi(20)
+        Dim RowHeight As Integer = DpiPx(30)
+        Dim IconSize As Integer = DpiPx(20)
         For Each it As String() In items
             Dim gb As GuideBlock = New GuideBlock()
             gb.Badge = New PictureBox() With {.Image = MakeBadge(it(0), RowHeight), .Size = New Size(RowHeight, RowHeight), .SizeMode = PictureBoxSizeMode.Normal, .BackColor = Color.Transparent}
-            ScrollPanel.Controls.Add(gb.Badge)
+            pnl.Controls.Add(gb.Badge)
             If Not String.IsNullOrEmpty(it(1)) Then
                 Dim bmp As Bitmap = UiHelper.LoadBitmap(it(1), Math.Min(48, IconSize))
                 If bmp IsNot Nothing Then
                     gb.Icon = New PictureBox() With {.Image = bmp, .SizeMode = PictureBoxSizeMode.Zoom, .Size = New Size(IconSize, IconSize), .BackColor = Color.Transparent}
-                    ScrollPanel.Controls.Add(gb.Icon)
+                    pnl.Controls.Add(gb.Icon)
                 End If
             End If
             gb.Title = New Label() With {.AutoSize = True, .Text = it(2), .ForeColor = Color.FromArgb(28, 36, 52), .Font = GuideFont(12.5F, FontStyle.Bold)}
             gb.Body = New Label() With {.AutoSize = True, .Text = it(3), .ForeColor = _guideGray, .Font = GuideFont(10.0F, FontStyle.Regular)}
-            ScrollPanel.Controls.Add(gb.Title) : ScrollPanel.Controls.Add(gb.Body)
+            pnl.Controls.Add(gb.Title) : pnl.Controls.Add(gb.Body)
             blocks.Add(gb)
         Next
         Dim layout As New Action(
             Sub()
-                Dim E = LayoutGuidePanel(ScrollPanel, FirstLabel, SecondLabel, blocks)
+                Dim cardWidth = LayoutGuidePanel(pnl, titleLabel, subtitleLabel, blocks)
                 If LastBackupCard IsNot Nothing Then
-                    LayoutLastBackupCard(LastBackupCard, E)
+                    LayoutLastBackupCard(LastBackupCard, cardWidth)
                 End If
             End Sub)
         ' Each handler is removed before it is added, so rebuilding the same panel never attaches
         ' it twice.
-        RemoveHandler ScrollPanel.Resize, AddressOf GuidePanel_Resize
-        AddHandler ScrollPanel.Resize, AddressOf GuidePanel_Resize
-        RemoveHandler ScrollPanel.ClientSizeChanged, AddressOf GuidePanel_Resize
-        AddHandler ScrollPanel.ClientSizeChanged, AddressOf GuidePanel_Resize
-        RemoveHandler ScrollPanel.VisibleChanged, AddressOf GuidePanel_Resize
-        AddHandler ScrollPanel.VisibleChanged, AddressOf GuidePanel_Resize
-        RemoveHandler ScrollPanel.Paint, AddressOf GuidePanel_Paint
-        AddHandler ScrollPanel.Paint, AddressOf GuidePanel_Paint
-        RemoveHandler ScrollPanel.Scroll, AddressOf GuidePanel_Scroll
-        AddHandler ScrollPanel.Scroll, AddressOf GuidePanel_Scroll
+        RemoveHandler pnl.Resize, AddressOf GuidePanel_Resize
+        AddHandler pnl.Resize, AddressOf GuidePanel_Resize
+        RemoveHandler pnl.ClientSizeChanged, AddressOf GuidePanel_Resize
+        AddHandler pnl.ClientSizeChanged, AddressOf GuidePanel_Resize
+        RemoveHandler pnl.VisibleChanged, AddressOf GuidePanel_Resize
+        AddHandler pnl.VisibleChanged, AddressOf GuidePanel_Resize
+        RemoveHandler pnl.Paint, AddressOf GuidePanel_Paint
+        AddHandler pnl.Paint, AddressOf GuidePanel_Paint
+        RemoveHandler pnl.Scroll, AddressOf GuidePanel_Scroll
+        AddHandler pnl.Scroll, AddressOf GuidePanel_Scroll
         ' Tag layout is fixed: index 0 is the layout action for GuidePanel_Resize and index 1 is
         ' the block list for GuidePanel_Paint.
-        ScrollPanel.Tag = New Object() {layout, blocks}
+        pnl.Tag = New Object() {layout, blocks}
         layout()
-        ScrollPanel.ResumeLayout(True)
+        pnl.ResumeLayout(True)
     End Sub
     ''' <summary>
     ''' Draws a connector line between each pair of consecutive badges, stopping 4 scaled pixels
@@ -83,12 +82,12 @@ Partial Public Class frmMain
             Exit Sub
         End If
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-        Using pen As New Pen(_guideLine, CSng(Math.Max(2, Dpi(2))))
+        Using pen As New Pen(_guideLine, CSng(Math.Max(2, DpiPx(2))))
             For k As Integer = 0 To blocks.Count - 2
                 Dim b1 = blocks(k).Badge
                 Dim b2 = blocks(k + 1).Badge
                 Dim cx As Integer = b1.Left + b1.Width \ 2
-                e.Graphics.DrawLine(pen, cx, b1.Bottom + Dpi(4), cx, b2.Top - Dpi(4))
+                e.Graphics.DrawLine(pen, cx, b1.Bottom + DpiPx(4), cx, b2.Top - DpiPx(4))
             Next
         End Using
     End Sub
@@ -153,13 +152,13 @@ Partial Public Class frmMain
         Return bytes.ToString("#,##0") & " 바이트"
     End Function
     Private Function BuildLastBackupCard() As Panel
-        Dim GuidePanel = New Panel() With {.BackColor = Color.White}
-        SetDoubleBuffered(GuidePanel)
-        AddHandler GuidePanel.Paint, Sub(s As Object, e As PaintEventArgs)
+        Dim card = New Panel() With {.BackColor = Color.White}
+        SetDoubleBuffered(card)
+        AddHandler card.Paint, Sub(s As Object, e As PaintEventArgs)
                                          Dim pn = DirectCast(s, Panel)
                                          ' The top accent stripe is 2 px on cards up to 80 scaled
                                          ' pixels tall and 3 px on taller ones.
-                                         Dim pady As Integer = If(pn.Height <= Dpi(80), 2, 3)
+                                         Dim pady As Integer = If(pn.Height <= DpiPx(80), 2, 3)
                                          ' Width and height are reduced by one so the right and
                                          ' bottom border edges fall inside the client area.
                                          Dim rc As New Rectangle(0, 0, pn.Width - 1, pn.Height - 1)
@@ -171,15 +170,14 @@ Partial Public Class frmMain
                                              e.Graphics.DrawRectangle(p, rc)
                                          End Using
                                      End Sub
-        ' This list shadows the form's Controls property. Its order is the display order, and
-        ' index 0 must stay the heading because LayoutLastBackupCard adds extra space before index
-        ' 1.
-        Dim Controls As New List(Of Control)()
+        ' Its order is the display order, and index 0 must stay the heading because
+        ' LayoutLastBackupCard adds extra space before index 1.
+        Dim lines As New List(Of Control)()
         Dim heading = New Label() With {.AutoSize = True, .Text = "지난 백업", .ForeColor = _guideNavy, .Font = GuideFont(13.0F, FontStyle.Bold), .BackColor = Color.Transparent}
-        Controls.Add(heading)
+        lines.Add(heading)
         Dim addLine = Sub(text As String, fore As Color, bold As Boolean)
                           Dim lb = New Label() With {.AutoSize = True, .Text = text, .ForeColor = fore, .Font = GuideFont(10.5F, If(bold, FontStyle.Bold, FontStyle.Regular)), .BackColor = Color.Transparent}
-                          Controls.Add(lb)
+                          lines.Add(lb)
                       End Sub
         Dim bodyFore As Color = Color.FromArgb(50, 50, 50)
         Dim errFore As Color = Color.FromArgb(200, 30, 30)
@@ -261,13 +259,13 @@ Partial Public Class frmMain
         If anySummary Then
             Dim logLink As New LinkLabel() With {.AutoSize = True, .Text = "로그폴더 열기", .BackColor = Color.Transparent, .Font = GuideFont(10.5F, FontStyle.Regular), .LinkColor = Color.FromArgb(37, 99, 235), .ActiveLinkColor = Color.FromArgb(37, 99, 235), .LinkBehavior = LinkBehavior.HoverUnderline}
             AddHandler logLink.LinkClicked, Sub() ShellHelper.RunExplorer(Path.Combine(AppGlobals.AppPath, "Log"))
-            Controls.Add(logLink)
+            lines.Add(logLink)
         End If
-        For Each ln As Control In Controls
-            GuidePanel.Controls.Add(ln)
+        For Each ln As Control In lines
+            card.Controls.Add(ln)
         Next
-        GuidePanel.Tag = Controls
-        Return GuidePanel
+        card.Tag = lines
+        Return card
     End Function
     ''' <summary>
     ''' width is the full card width. Lines wrap at width minus 48 scaled pixels of side padding,
@@ -278,23 +276,23 @@ Partial Public Class frmMain
         If lines Is Nothing Then
             Exit Sub
         End If
-        Dim padX As Integer = Dpi(24)
-        Dim y As Integer = Dpi(16)
+        Dim padX As Integer = DpiPx(24)
+        Dim y As Integer = DpiPx(16)
         For idx As Integer = 0 To lines.Count - 1
             Dim ln As Control = lines(idx)
             ln.MaximumSize = New Size(width - padX * 2, 0)
             If idx = 1 Then
-                y += Dpi(6)
+                y += DpiPx(6)
             End If
             If TypeOf ln Is LinkLabel Then
-                y += Dpi(6)
+                y += DpiPx(6)
             End If
             ln.Location = New Point(padX, y)
-            y += ln.Height + Dpi(5)
+            y += ln.Height + DpiPx(5)
         Next
         ' The card height follows its content: the last line's bottom plus 5 and 14 scaled pixels
         ' of bottom padding.
-        card.Size = New Size(width, y + Dpi(14))
+        card.Size = New Size(width, y + DpiPx(14))
         card.Invalidate()
     End Sub
     ''' <summary>
@@ -539,46 +537,46 @@ Partial Public Class frmMain
     ''' 배지, 아이콘, 제목, 본문. 글은 패널 폭에 맞춰 줄을 바꾸고, 카드 폭을 돌려준다.
     ''' </summary>
     Private Function LayoutGuidePanel(pnl As Panel, titleLabel As Label, subtitleLabel As Label, blocks As List(Of GuideBlock)) As Integer
-        Dim padX As Integer = Dpi(28)
+        Dim padX As Integer = DpiPx(28)
         ' Locations are offset by the scroll position, so a scrolled panel still lays out from its top.
         Dim top As Integer = pnl.AutoScrollPosition.Y
-        Dim width As Integer = Math.Max(Dpi(260), pnl.ClientSize.Width - padX * 2)
-        Dim y As Integer = top + Dpi(24)
+        Dim width As Integer = Math.Max(DpiPx(260), pnl.ClientSize.Width - padX * 2)
+        Dim y As Integer = top + DpiPx(24)
         titleLabel.MaximumSize = New Size(width, 0)
         titleLabel.Location = New Point(padX, y)
-        y += titleLabel.Height + Dpi(4)
+        y += titleLabel.Height + DpiPx(4)
         subtitleLabel.MaximumSize = New Size(width, 0)
-        subtitleLabel.Location = New Point(padX + Dpi(2), y)
-        y += subtitleLabel.Height + Dpi(20)
+        subtitleLabel.Location = New Point(padX + DpiPx(2), y)
+        y += subtitleLabel.Height + DpiPx(20)
 
         ' 지난 백업 카드: BuildLastBackupCard 가 줄 목록을 Tag 에 둔 패널.
         Dim card As Panel = pnl.Controls.OfType(Of Panel)().FirstOrDefault(Function(p) TypeOf p.Tag Is List(Of Control))
         If card IsNot Nothing Then
             ' 카드 안의 줄은 LayoutLastBackupCard 의 좌우 여백(24)을 뺀 폭에서 줄을 바꾼다.
             For Each ln As Label In CType(card.Tag, List(Of Control)).OfType(Of Label)()
-                UiHelper.FitLabel(ln, width - Dpi(24) * 2)
+                UiHelper.FitLabel(ln, width - DpiPx(24) * 2)
             Next
             LayoutLastBackupCard(card, width)
             card.Location = New Point(padX, y)
-            y += card.Height + Dpi(24)
+            y += card.Height + DpiPx(24)
         End If
 
         For Each gb As GuideBlock In blocks
             ' 본문은 배지 오른쪽, 제목은 아이콘이 있으면 그 오른쪽에서 시작한다.
-            Dim bodyX As Integer = padX + gb.Badge.Width + Dpi(14)
+            Dim bodyX As Integer = padX + gb.Badge.Width + DpiPx(14)
             Dim titleX As Integer = bodyX
             gb.Badge.Location = New Point(padX, y)
             If gb.Icon IsNot Nothing Then
                 gb.Icon.Location = New Point(bodyX, y + (gb.Badge.Height - gb.Icon.Height) \ 2)
-                titleX += gb.Icon.Width + Dpi(8)
+                titleX += gb.Icon.Width + DpiPx(8)
             End If
-            gb.Title.MaximumSize = New Size(Math.Max(Dpi(80), padX + width - titleX), 0)
+            gb.Title.MaximumSize = New Size(Math.Max(DpiPx(80), padX + width - titleX), 0)
             gb.Title.Location = New Point(titleX, y + Math.Max(0, (gb.Badge.Height - gb.Title.Height) \ 2))
-            UiHelper.FitLabel(gb.Body, Math.Max(Dpi(80), padX + width - bodyX))
-            gb.Body.Location = New Point(bodyX, Math.Max(gb.Title.Bottom, gb.Badge.Bottom - Dpi(4)) + Dpi(4))
-            y = Math.Max(gb.Badge.Bottom, gb.Body.Bottom) + Dpi(22)
+            UiHelper.FitLabel(gb.Body, Math.Max(DpiPx(80), padX + width - bodyX))
+            gb.Body.Location = New Point(bodyX, Math.Max(gb.Title.Bottom, gb.Badge.Bottom - DpiPx(4)) + DpiPx(4))
+            y = Math.Max(gb.Badge.Bottom, gb.Body.Bottom) + DpiPx(22)
         Next
-        pnl.AutoScrollMargin = New Size(0, Dpi(8))
+        pnl.AutoScrollMargin = New Size(0, DpiPx(8))
         Return width
     End Function
 
