@@ -1,13 +1,6 @@
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    '체크박스는 한번 클릭했을 때만 변경
-
-#Region "VARIABLES"
-
-
-#End Region
-
 #Region "북마크 파일"
     '브라우저 사용자 데이터 폴더에서 프로필별 북마크 파일을 찾는다 (기본 프로필 먼저)
     Private Shared Function FindBookmarkFiles(ByVal userDataDir As String, ByVal title As String) As List(Of KeyValuePair(Of String, String))
@@ -48,8 +41,7 @@ Partial Public Class frmMain
 
     '폴더 트리뷰에서 마우스 클릭
     Private Sub tvFolder_NodeMouseClick(ByVal sender As Object, ByVal e As TreeNodeMouseClickEventArgs) Handles tvFolder.NodeMouseClick
-        Dim objNSH As TreeViewHitTestInfo
-        objNSH = tvFolder.HitTest(e.X, e.Y)
+        Dim hit As TreeViewHitTestInfo = tvFolder.HitTest(e.X, e.Y)
 
         Select Case e.Button
             Case MouseButtons.Right
@@ -69,8 +61,8 @@ Partial Public Class frmMain
                     bnFolderPop.Show(tvFolder, e.Location)
                 End If
             Case MouseButtons.Left
-                If objNSH.Location = TreeViewHitTestLocations.Label OrElse _
-                objNSH.Location = TreeViewHitTestLocations.Image Then
+                If hit.Location = TreeViewHitTestLocations.Label OrElse _
+                hit.Location = TreeViewHitTestLocations.Image Then
                     tvFolder.SelectedNode = e.Node
 
                     NodeClick(e.Node)
@@ -305,20 +297,20 @@ Partial Public Class frmMain
         lvi.SubItems.Add(AppGlobals.GetFExtension(fi.Name))
         '파일 정보 얻기 좋은 게 FileInfo라 여기서 얻어서, 호출자는 FileInfo가 아니라 파일 목록을 바로 넘겨 배치
 
-        Dim lenght As Long = 0 'UI
-        Dim date_value As String = String.Empty
+        Dim length As Long = 0 'UI
+        Dim dateText As String = String.Empty
         ' An IOException leaves size 0 and an empty date. Other exceptions propagate to the
         ' caller.
         Try
-            lenght = fi.Length
-            date_value = AppGlobals.VbDateString(fi.LastWriteTime)
+            length = fi.Length
+            dateText = AppGlobals.VbDateString(fi.LastWriteTime)
         Catch ex As System.IO.IOException
 
         End Try
 
         ' Floating-point division, e.g. 1536 bytes -> "1.50 KB".
-        lvi.SubItems.Add((lenght / 1024).ToString("#,##0.00") & " KB")
-        lvi.SubItems.Add(date_value)
+        lvi.SubItems.Add((length / 1024).ToString("#,##0.00") & " KB")
+        lvi.SubItems.Add(dateText)
 
         Return lvi
     End Function
@@ -360,11 +352,11 @@ Partial Public Class frmMain
                     If DirCount > 200 Then
                         ' The empty Name makes NodeClick clear the list and makes ConfirmOverlap
                         ' and RemoveFolder skip this node.
-                        Dim dmyNode = AddNode(
+                        Dim placeholderNode = AddNode(
                             pNode.Nodes, "",
                             "이하 폴더 표시 생략....", "closedfolder", Nothing)
-                        dmyNode.ForeColor = System.Drawing.Color.Blue
-                        tvFolder.HideCheckBox(dmyNode)
+                        placeholderNode.ForeColor = System.Drawing.Color.Blue
+                        tvFolder.HideCheckBox(placeholderNode)
                     End If
                 Else
                     If loadFiles Then
@@ -530,7 +522,7 @@ Partial Public Class frmMain
         fNode.Checked = True
         fNode.ForeColor = Color.Blue
         fNode.NodeFont = New Font(tvFolder.Font, FontStyle.Bold)
-        fNode.Text = CStr(fNode.Text) '쓰잘데기 필요
+        fNode.Text = fNode.Text '쓰잘데기 필요
 
     End Sub
 
@@ -578,7 +570,7 @@ Partial Public Class frmMain
                 Return MessageBox.Show(Me, msg & vbCrLf & vbCrLf &
                                        "함께 백업하면 같은 파일이 두 번 복사됩니다." & vbCrLf &
                                        "그래도 추가할까요?" & vbCrLf & vbCrLf & path,
-                                       "앗!백업", MessageBoxButtons.OKCancel,
+                                       AppGlobals.AppTitle, MessageBoxButtons.OKCancel,
                                        MessageBoxIcon.Exclamation,
                                        MessageBoxDefaultButton.Button2) = DialogResult.OK
             End If
@@ -606,13 +598,13 @@ Partial Public Class frmMain
         ' Any answer other than No goes ahead with the removal.
         If Ask(selectedNode.Text & " 폴더를 백업 목록에서 제거하시겠습니까? (실제 폴더가 삭제되는 것은 아님. 목록에서만 제거됨)") <> DialogResult.No Then
 
-            Dim scriptArrays = TextFileHelper.SplitLines(TextFileHelper.GetTextFileString(AppGlobals.BackupListFile))
-            Dim newScript = scriptArrays.Select(
+            Dim lines = TextFileHelper.SplitLines(TextFileHelper.GetTextFileString(AppGlobals.BackupListFile))
+            Dim keptLines = lines.Select(
                 Function(x) x.Trim()) _
                 .Where(Function(x) Not AppGlobals.Like(selectedNode.Name, x))
 
 
-            TextFileHelper.SaveTextFile(AppGlobals.BackupListFile, String.Join(vbCrLf, newScript))
+            TextFileHelper.SaveTextFile(AppGlobals.BackupListFile, String.Join(vbCrLf, keptLines))
 
             lvFile.Items.Clear()
             ' The neighbour is taken before Remove, while NextNode and PrevNode still point to it.
@@ -642,10 +634,10 @@ Partial Public Class frmMain
 
         If Ask("다음 폴더를 백업 예외 폴더로 추가하여 백업되지 않도록 합니다. 계속하시겠습니까?" & vbCrLf & vbCrLf & node.Name) <> DialogResult.No Then
 
-            Dim nScript = TextFileHelper.GetTextFileString(AppGlobals.ExceptFolderFile) & vbCrLf & node.Name
-            TextFileHelper.SaveTextFile(AppGlobals.ExceptFolderFile, nScript)
+            Dim newText = TextFileHelper.GetTextFileString(AppGlobals.ExceptFolderFile) & vbCrLf & node.Name
+            TextFileHelper.SaveTextFile(AppGlobals.ExceptFolderFile, newText)
             ' The rule is rebuilt right after saving, so the icon refresh below uses the new list.
-            AppGlobals.ExceptFolder = ExceptRules.GetFinalRegExpress(nScript, True)
+            AppGlobals.ExceptFolder = ExceptRules.GetFinalRegExpress(newText, True)
             node.ImageKey = "exceptfolder"
             node.SelectedImageKey = "exceptfolder"
             '하위폴더에도 예외 아이콘 적용
@@ -666,13 +658,13 @@ Partial Public Class frmMain
         selectedFolder = AppGlobals.TrimEndBackslash(selectedNode.Name.ToLower)
 
 
-        Dim scriptArrays = TextFileHelper.SplitLines(TextFileHelper.GetTextFileString(AppGlobals.ExceptFolderFile))
+        Dim lines = TextFileHelper.SplitLines(TextFileHelper.GetTextFileString(AppGlobals.ExceptFolderFile))
         ' Every remaining line is lowercased, so the whole file is saved in lower case.
-        Dim newScripts = scriptArrays.Select(Function(x) x.ToLower).Where(Function(x) Not AppGlobals.Like(selectedFolder, x))
-        Dim newScript = String.Join(vbCrLf, newScripts)
+        Dim keptLines = lines.Select(Function(x) x.ToLower).Where(Function(x) Not AppGlobals.Like(selectedFolder, x))
+        Dim newText = String.Join(vbCrLf, keptLines)
 
-        TextFileHelper.SaveTextFile(AppGlobals.ExceptFolderFile, newScript)
-        AppGlobals.ExceptFolder = ExceptRules.GetFinalRegExpress(newScript, True)
+        TextFileHelper.SaveTextFile(AppGlobals.ExceptFolderFile, newText)
+        AppGlobals.ExceptFolder = ExceptRules.GetFinalRegExpress(newText, True)
         ' This reset is only a start. ApplyFolderExceptIcon puts the excluded icon back if the
         ' parent is excluded or another pattern still matches.
         selectedNode.ImageKey = "closedfolder"
@@ -722,15 +714,15 @@ Partial Public Class frmMain
             Exit Sub
         End If
 
-        Dim selectedFile2 = exceptMask.ToLower
+        Dim maskLower = exceptMask.ToLower
         ' The new mask is kept in its typed case. Existing lines are lowercased, and lines it
         ' matches through AppGlobals.Like are dropped.
-        Dim newScripts As New List(Of String) From {exceptMask}
-        newScripts.AddRange(TextFileHelper.SplitLines(TextFileHelper.GetTextFileString(AppGlobals.ExceptFileFile)) _
-        .Select(Function(x) x.ToLower()).Where(Function(x) Not AppGlobals.Like(selectedFile2, x)))
-        Dim newScript = String.Join(vbCrLf, newScripts)
-        TextFileHelper.SaveTextFile(AppGlobals.ExceptFileFile, newScript)
-        AppGlobals.ExceptFile = ExceptRules.GetFinalRegExpress(newScript, False)
+        Dim newLines As New List(Of String) From {exceptMask}
+        newLines.AddRange(TextFileHelper.SplitLines(TextFileHelper.GetTextFileString(AppGlobals.ExceptFileFile)) _
+        .Select(Function(x) x.ToLower()).Where(Function(x) Not AppGlobals.Like(maskLower, x)))
+        Dim newText = String.Join(vbCrLf, newLines)
+        TextFileHelper.SaveTextFile(AppGlobals.ExceptFileFile, newText)
+        AppGlobals.ExceptFile = ExceptRules.GetFinalRegExpress(newText, False)
 
         ApplyExceptIcon(True)
 
@@ -738,21 +730,21 @@ Partial Public Class frmMain
 
     'except 제거
     Private Sub DelExceptFile()
-        Dim selectedFile As String
+        Dim mask As String
 
         Dim item = SelectedFileItem
         If item Is Nothing OrElse item.Name.Length = 0 Then Return
 
         ' Only lines matching "*." plus the file's extension column are removed; other masks that
         ' exclude this file stay.
-        selectedFile = ("*." + item.SubItems(1).Text).ToLower
+        mask = ("*." + item.SubItems(1).Text).ToLower
 
 
-        Dim scriptArrays = TextFileHelper.SplitLines(TextFileHelper.GetTextFileString(AppGlobals.ExceptFileFile))
-        Dim newScript = String.Join(vbCrLf, scriptArrays.Select(Function(x) x.ToLower).Where(Function(x) Not AppGlobals.Like(selectedFile, x)))
-        TextFileHelper.SaveTextFile(AppGlobals.ExceptFileFile, newScript)
+        Dim lines = TextFileHelper.SplitLines(TextFileHelper.GetTextFileString(AppGlobals.ExceptFileFile))
+        Dim newText = String.Join(vbCrLf, lines.Select(Function(x) x.ToLower).Where(Function(x) Not AppGlobals.Like(mask, x)))
+        TextFileHelper.SaveTextFile(AppGlobals.ExceptFileFile, newText)
 
-        AppGlobals.ExceptFile = ExceptRules.GetFinalRegExpress(newScript, False)
+        AppGlobals.ExceptFile = ExceptRules.GetFinalRegExpress(newText, False)
         ApplyExceptIcon(True)
 
 
