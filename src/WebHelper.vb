@@ -24,7 +24,7 @@ Retry:
             req.Timeout = CInt(1000 * maxWaitSecond)
             req.ReadWriteTimeout = req.Timeout
             req.CachePolicy = New Cache.RequestCachePolicy(Cache.RequestCacheLevel.NoCacheNoStore)
-            req.UserAgent = "앗!백업"
+            req.UserAgent = AppGlobals.AppTitle
             Dim resTask = req.GetResponseAsync
             ' HttpWebRequest.Timeout does not apply to async calls, so the race against a delay
             ' enforces it. Getting the response and reading the body each get the full timeout.

@@ -274,7 +274,7 @@ Public Class frmCopyProcess
         If _state = ButtonState.Finished Then
             ' 작업이 끝나면 버튼은 "닫기" — 묻지 않고 창을 닫는다.
             Me.Close()
-        ElseIf _main.CancelSign OrElse MessageBox.Show(Me, "작업을 중단하시겠습니까?", "앗!백업", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.No Then
+        ElseIf _main.CancelSign OrElse MessageBox.Show(Me, "작업을 중단하시겠습니까?", AppGlobals.AppTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.No Then
             If Not _main.CancelSign Then _main.RequestCancel()
             ' While copying, the button stays grey until ShowFinished switches it to Close. With
             ' no copy running, it finishes at once.
@@ -294,7 +294,7 @@ Public Class frmCopyProcess
         ' A Windows shutdown is never blocked.
         If _main.OnCopy AndAlso e.CloseReason <> CloseReason.WindowsShutDown Then
             ' 복사 중에 상태 창을 닫아 버리면 진행 상황을 알 수 없으니, 종료를 막고 둔다.
-            MessageBox.Show(Me, "백업 중입니다. 작업을 멈추거나 완료 된 후 닫으십시오.", "앗!백업", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            MessageBox.Show(Me, "백업 중입니다. 작업을 멈추거나 완료 된 후 닫으십시오.", AppGlobals.AppTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
             e.Cancel = True
         Else
             ' The main form is re-enabled only when the close actually proceeds.

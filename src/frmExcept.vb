@@ -235,7 +235,7 @@ Public Class frmExcept
     End Sub
 
     Private Sub Info(ByVal msg As String)
-        MessageBox.Show(Me, msg, "앗!백업", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        MessageBox.Show(Me, msg, AppGlobals.AppTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
 End Class

@@ -275,7 +275,7 @@ Partial Public Class frmMain
         If manual Then UseWaitCursor = True
         Try
             Dim result As AutoUpdate.CheckResult
-            Dim startedOk As Boolean
+            Dim downloaded As Boolean
             If manual Then ShowUpdateNotice("업데이트 확인 중...", 0)
             Dim update As AutoUpdate.UpdateInfo = Nothing
             ' 확인과 파일 받기는 UI 스레드를 멈추지 않도록 스레드풀에서 실행한다.
@@ -299,11 +299,11 @@ Partial Public Class frmMain
             End If
 
             ShowUpdateNotice($"새 버전 {update.Version} 로 업데이트합니다... (바뀐 파일 {update.Needed.Count}개 받는 중)", 0)
-            startedOk = Await Task.Run(Function() AutoUpdate.DownloadNeeded(update))
+            downloaded = Await Task.Run(Function() AutoUpdate.DownloadNeeded(update))
 
             If IsDisposed Then Exit Sub
 
-            If Not startedOk Then
+            If Not downloaded Then
                 ShowUpdateNotice(Nothing, 0)
                 If manual Then Info("업데이트 파일을 받지 못했습니다. 나중에 다시 시도하십시오.")
                 Exit Sub

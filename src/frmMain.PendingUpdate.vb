@@ -1,19 +1,6 @@
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-#Region "도구모음"
-
-#End Region
-
-#Region "폴더영역"
-#End Region
-
-#Region "파일영역"
-#End Region
-
-#Region "하단영역"
-#End Region
-
     ''' <summary>
     ''' Each call queues one more run; calling it twice before the queue drains runs
     ''' ApplyPendingUpdate twice.

@@ -170,7 +170,7 @@ Partial Public Class frmMain
             Sub()
                 ' Falls back to the main form when no copy window exists.
                 Dim owner As IWin32Window = If(_copyForm, CType(Me, IWin32Window))
-                MessageBox.Show(owner, "백업 드라이브의 디스크 공간이 부족합니다. 공간을 충분히 늘린 후 다시 시도하십시오. 작업을 중지합니다.", "앗!백업", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
+                MessageBox.Show(owner, "백업 드라이브의 디스크 공간이 부족합니다. 공간을 충분히 늘린 후 다시 시도하십시오. 작업을 중지합니다.", AppGlobals.AppTitle, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
             End Sub))
     End Sub
 
@@ -253,7 +253,7 @@ Partial Public Class frmMain
 
     Private Shared Function SpeedText(filesPerSec As Double, mbPerSec As Double) As String
         ' Rates below 10 MB/s get one decimal place.
-        Return filesPerSec.ToString("#,##0") & " 파일/초 · " & mbPerSec.ToString(If(mbPerSec < SpeedWindowSeconds, "#,##0.0", "#,##0")) & " MB/초"
+        Return filesPerSec.ToString("#,##0") & " 파일/초 · " & mbPerSec.ToString(If(mbPerSec < 10, "#,##0.0", "#,##0")) & " MB/초"
     End Function
 
     Private Sub ShowFinalSpeed(cf As frmCopyProcess, totalSeconds As Double)
@@ -285,17 +285,17 @@ Partial Public Class frmMain
     End Function
 
     Private Sub Info(msg As String)
-        MessageBox.Show(Me, msg, "앗!백업", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        MessageBox.Show(Me, msg, AppGlobals.AppTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
     Private Function Ask(msg As String) As DialogResult
-        Return MessageBox.Show(Me, msg, "앗!백업", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+        Return MessageBox.Show(Me, msg, AppGlobals.AppTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
     End Function
 
     Private Sub ShowErrMsg(errNumber As Integer, errDescription As String)
         MessageBox.Show(Me, "다음 오류가 발생하였습니다." & vbCrLf & vbCrLf &
                        "오류번호 : " + errNumber.ToString() & vbCrLf &
-                       "오류내용 : " + errDescription, "앗!백업", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                       "오류내용 : " + errDescription, AppGlobals.AppTitle, MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Sub
 
     <System.Diagnostics.DebuggerNonUserCode()>
