@@ -99,7 +99,7 @@ Public Class ModernProgressBar
 
         ' Fill scales linearly with Value. For example, Width 201 gives r.Width 200, so Value
         ' 50 of 100 fills 100 px.
-        Dim fillW As Single = CType(r.Width * _value / _maximum, Single)
+        Dim fillW As Single = r.Width * _value / _maximum
         If fillW >= 1 Then
             ' The fill is never narrower than the bar's shorter side, so both rounded ends
             ' still form a full half-circle. Fills under 1 px are not drawn at all.
@@ -249,14 +249,14 @@ Public Class ShineBanner
             g.RotateTransform(20)
             ' The band is made three times the image height so the 20° tilt still covers the
             ' clipped area top to bottom.
-            Dim band_rect As New RectangleF(-band / 2, -r.Height * 1.5F, band, r.Height * 3)
-            Using b As New LinearGradientBrush(band_rect, Color.Transparent, Color.Transparent, LinearGradientMode.Horizontal)
+            Dim bandRect As New RectangleF(-band / 2, -r.Height * 1.5F, band, r.Height * 3)
+            Using b As New LinearGradientBrush(bandRect, Color.Transparent, Color.Transparent, LinearGradientMode.Horizontal)
                 Dim cb As New ColorBlend(3)
                 ' Alpha goes 0→110→0, which gives the band soft edges.
                 cb.Colors = {Color.FromArgb(0, Color.White), Color.FromArgb(110, Color.White), Color.FromArgb(0, Color.White)}
                 cb.Positions = {0.0F, 0.5F, 1.0F}
                 b.InterpolationColors = cb
-                g.FillRectangle(b, band_rect)
+                g.FillRectangle(b, bandRect)
             End Using
         Finally
             g.Restore(st)

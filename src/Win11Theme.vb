@@ -158,10 +158,8 @@ Public Module Win11Theme
             ' missing DLL or entry point.
             DwmSetWindowAttribute(f.Handle, DWMWA_WINDOW_CORNER_PREFERENCE, pref, 4)
             ' 타이틀바 색을 폼 배경색(불투명하지 않으면 WindowBack)에 맞춘다.
-            Dim bg As Color = f.BackColor
-            ' bg and f.BackColor are the same value here. A translucent back colour falls back to
-            ' WindowBack.
-            Dim col As Integer = ToColorRef(If(bg.A = 255, f.BackColor, WindowBack))
+            ' A translucent back colour falls back to WindowBack.
+            Dim col As Integer = ToColorRef(If(f.BackColor.A = 255, f.BackColor, WindowBack))
             DwmSetWindowAttribute(f.Handle, DWMWA_CAPTION_COLOR, col, 4)
             ' 테두리색과 제목 글자색
             col = ToColorRef(Color.FromArgb(200, 200, 200))
