@@ -148,8 +148,8 @@ Public NotInheritable Class DriveProbe
                 ' BusType sits at byte 28 of the device descriptor, and requiring at least 32
                 ' returned bytes ensures all four of its bytes were filled.
                 Select Case BitConverter.ToInt32(buf, 28)
-                    Case 7, 12 : Return True ' USB, SD
-                    Case Else : Return BitConverter.ToInt32(buf, 28) = 13 ' MMC
+                    Case 7, 12, 13 : Return True ' USB, SD, MMC
+                    Case Else : Return False
                 End Select
             End If
         End Using

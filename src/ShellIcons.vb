@@ -180,8 +180,7 @@ Public Module ShellIcons
         If bmp Is Nothing Then Return ret
         Using g As Graphics = Graphics.FromImage(ret)
             g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
-            Dim size As Integer = Math.Min(width, Math.Min(height, Math.Max(bmp.Width, 16 * width \ 16)))
-            size = Math.Min(size, width)
+            Dim size As Integer = Math.Min(width, height)
             ' Integer halving centers the image; an odd leftover pixel goes to the right and
             ' bottom.
             g.DrawImage(bmp, (width - size) \ 2, (height - size) \ 2, size, size)
