@@ -25,7 +25,7 @@ Partial Class frmCopyProcess
         Me.components = New System.ComponentModel.Container()
         Me.pnlHeader = New System.Windows.Forms.Panel()
         Me.lblTitle = New System.Windows.Forms.Label()
-        Me.Label1 = New System.Windows.Forms.Label()
+        Me.lblSubtitle = New System.Windows.Forms.Label()
         Me.lblRoot = New System.Windows.Forms.Label()
         Me.pbFolder = New ABackup.ModernProgressBar()
         Me.lblFile = New System.Windows.Forms.Label()
@@ -59,7 +59,7 @@ Partial Class frmCopyProcess
         '
         Me.pnlHeader.BackColor = System.Drawing.Color.FromArgb(CType(CType(30, Byte), Integer), CType(CType(64, Byte), Integer), CType(CType(124, Byte), Integer))
         Me.pnlHeader.Controls.Add(Me.lblTitle)
-        Me.pnlHeader.Controls.Add(Me.Label1)
+        Me.pnlHeader.Controls.Add(Me.lblSubtitle)
         Me.pnlHeader.Dock = System.Windows.Forms.DockStyle.Top
         Me.pnlHeader.Location = New System.Drawing.Point(0, 0)
         Me.pnlHeader.Name = "pnlHeader"
@@ -77,15 +77,15 @@ Partial Class frmCopyProcess
         Me.lblTitle.TabIndex = 0
         Me.lblTitle.Text = "백업 진행 중"
         '
-        'Label1
+        'lblSubtitle
         '
-        Me.Label1.AutoSize = True
-        Me.Label1.ForeColor = System.Drawing.Color.FromArgb(CType(CType(203, Byte), Integer), CType(CType(220, Byte), Integer), CType(CType(240, Byte), Integer))
-        Me.Label1.Location = New System.Drawing.Point(20, 37)
-        Me.Label1.Name = "Label1"
-        Me.Label1.Size = New System.Drawing.Size(420, 15)
-        Me.Label1.TabIndex = 1
-        Me.Label1.Text = "각 폴더의 첫 백업은 느리지만 이후부터는 변경된 것만 복사하므로 빠르게 완료됩니다."
+        Me.lblSubtitle.AutoSize = True
+        Me.lblSubtitle.ForeColor = System.Drawing.Color.FromArgb(CType(CType(203, Byte), Integer), CType(CType(220, Byte), Integer), CType(CType(240, Byte), Integer))
+        Me.lblSubtitle.Location = New System.Drawing.Point(20, 37)
+        Me.lblSubtitle.Name = "lblSubtitle"
+        Me.lblSubtitle.Size = New System.Drawing.Size(420, 15)
+        Me.lblSubtitle.TabIndex = 1
+        Me.lblSubtitle.Text = "각 폴더의 첫 백업은 느리지만 이후부터는 변경된 것만 복사하므로 빠르게 완료됩니다."
         '
         'lblRoot
         '
@@ -358,7 +358,7 @@ Partial Class frmCopyProcess
     End Sub
     Friend WithEvents pnlHeader As Panel
     Friend WithEvents lblTitle As Label
-    Friend WithEvents Label1 As Label
+    Friend WithEvents lblSubtitle As Label
     Friend WithEvents lblRoot As Label
     Friend WithEvents pbFolder As ModernProgressBar
     Friend WithEvents lblFile As Label

@@ -306,7 +306,7 @@ Public Class frmCopyProcess
     Public Sub ShowFinished(cancelled As Boolean)
         lblTitle.Text = If(cancelled, "백업 중지됨", "백업 완료")
         pnlHeader.BackColor = If(cancelled, Color.FromArgb(180, 83, 9), Color.FromArgb(21, 128, 61))
-        Label1.Text = If(cancelled,
+        lblSubtitle.Text = If(cancelled,
             "작업을 중지했습니다. 다음 백업 때 남은 파일을 이어서 복사합니다.",
             "모든 작업을 마쳤습니다. 아래 작업 기록을 확인하세요.")
         SetButtonState(ButtonState.Finished)

@@ -43,11 +43,11 @@ Public Class frmExcept
     Private Sub LoadExcept()
 
         Dim lines As String() = TextFileHelper.SplitLines(TextFileHelper.GetTextFileString(AppGlobals.ExceptFolderFile))
-        Dim divided = lines.Select(Function(x) x.Trim).ToList
+        Dim trimmed = lines.Select(Function(x) x.Trim).ToList
         ' Lines that are full paths go to lvFolder. The rest are normalized here, so entries saved
         ' before the current rules show in today's form.
-        FillList(Me.lvFolder, String.Join(vbCrLf, divided.Where(AddressOf ExceptRules.IsFullPathLine)), "exceptfolder")
-        FillList(Me.lvFolderStr, String.Join(vbCrLf, divided.Where(Function(x) Not ExceptRules.IsFullPathLine(x)).Select(AddressOf ExceptRules.NormalizeFolderPattern)), "exceptfolder")
+        FillList(Me.lvFolder, String.Join(vbCrLf, trimmed.Where(AddressOf ExceptRules.IsFullPathLine)), "exceptfolder")
+        FillList(Me.lvFolderStr, String.Join(vbCrLf, trimmed.Where(Function(x) Not ExceptRules.IsFullPathLine(x)).Select(AddressOf ExceptRules.NormalizeFolderPattern)), "exceptfolder")
         FillList(Me.lvFile, TextFileHelper.GetTextFileString(AppGlobals.ExceptFileFile), "exceptfile")
 
     End Sub
@@ -170,20 +170,20 @@ Public Class frmExcept
 
     Private Sub cmdAddFolder_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAddFolder.Click
 
-        Dim tmpPath = ShellHelper.BrowseForFolder(Me, "예외 폴더를 선택하세요. 선택된 폴더 및 그 하위의 파일은 백업되지 않습니다.", "c:\")
+        Dim folderPath = ShellHelper.BrowseForFolder(Me, "예외 폴더를 선택하세요. 선택된 폴더 및 그 하위의 파일은 백업되지 않습니다.", "c:\")
         ' An empty path means the user cancelled.
-        If tmpPath.Length = 0 Then Exit Sub
+        If folderPath.Length = 0 Then Exit Sub
         ' Paths of three or fewer characters, such as "c:\", are drive roots.
-        If tmpPath.Length < 4 Then
+        If folderPath.Length < 4 Then
             Me.Info("루트 폴더는 추가할 수 없습니다.")
             Exit Sub
         End If
-        If Me.lvFolder.Items.ContainsKey(tmpPath) Then
+        If Me.lvFolder.Items.ContainsKey(folderPath) Then
             Me.Info("이미 추가된 폴더입니다.")
             Exit Sub
         End If
 
-        AddAndSelect(Me.lvFolder, tmpPath, "exceptfolder")
+        AddAndSelect(Me.lvFolder, folderPath, "exceptfolder")
 
     End Sub
 
@@ -216,13 +216,13 @@ Public Class frmExcept
 
         ' Real folders and folder patterns share one file. LoadExcept splits them apart again with
         ' IsFullPathLine, so their order in the file does not matter.
-        Dim tmpString = String.Join(vbCrLf, Me.lvFolder.Items.Cast(Of ListViewItem).Concat(Me.lvFolderStr.Items.Cast(Of ListViewItem)).Select(Function(x) x.Text))
-        TextFileHelper.SaveTextFile(AppGlobals.ExceptFolderFile, tmpString)
+        Dim listText = String.Join(vbCrLf, Me.lvFolder.Items.Cast(Of ListViewItem).Concat(Me.lvFolderStr.Items.Cast(Of ListViewItem)).Select(Function(x) x.Text))
+        TextFileHelper.SaveTextFile(AppGlobals.ExceptFolderFile, listText)
         ' True builds the folder rules and False the file rules.
-        AppGlobals.ExceptFolder = ExceptRules.GetFinalRegExpress(tmpString, True)
-        tmpString = String.Join(vbCrLf, Me.lvFile.Items.Cast(Of ListViewItem).Select(Function(x) x.Text))
-        TextFileHelper.SaveTextFile(AppGlobals.ExceptFileFile, tmpString)
-        AppGlobals.ExceptFile = ExceptRules.GetFinalRegExpress(tmpString, False)
+        AppGlobals.ExceptFolder = ExceptRules.GetFinalRegExpress(listText, True)
+        listText = String.Join(vbCrLf, Me.lvFile.Items.Cast(Of ListViewItem).Select(Function(x) x.Text))
+        TextFileHelper.SaveTextFile(AppGlobals.ExceptFileFile, listText)
+        AppGlobals.ExceptFile = ExceptRules.GetFinalRegExpress(listText, False)
 
         ' Only OK sets this. Cancel leaves the False set in Load, and nothing is saved.
         Me.IsChanged = True
