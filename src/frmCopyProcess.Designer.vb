@@ -46,7 +46,7 @@ Partial Class frmCopyProcess
         Me.txtStatus = New System.Windows.Forms.RichTextBox()
         Me.lblFooterLine = New System.Windows.Forms.Label()
         Me.imgHome = New System.Windows.Forms.PictureBox()
-        Me.Label2 = New System.Windows.Forms.Label()
+        Me.lblHomeNote = New System.Windows.Forms.Label()
         Me.lblHome = New System.Windows.Forms.Label()
         Me.ToolTip1 = New System.Windows.Forms.ToolTip(Me.components)
         Me.pnlHeader.SuspendLayout()
@@ -300,15 +300,15 @@ Partial Class frmCopyProcess
         Me.imgHome.TabIndex = 13
         Me.imgHome.TabStop = False
         '
-        'Label2
+        'lblHomeNote
         '
-        Me.Label2.AutoSize = True
-        Me.Label2.ForeColor = System.Drawing.Color.FromArgb(CType(CType(71, Byte), Integer), CType(CType(85, Byte), Integer), CType(CType(105, Byte), Integer))
-        Me.Label2.Location = New System.Drawing.Point(60, 557)
-        Me.Label2.Name = "Label2"
-        Me.Label2.Size = New System.Drawing.Size(470, 15)
-        Me.Label2.TabIndex = 14
-        Me.Label2.Text = "누리솔루션은 대한민국 사업자 필수품, 최고의 경리프로그램 - 누리장부 개발사입니다."
+        Me.lblHomeNote.AutoSize = True
+        Me.lblHomeNote.ForeColor = System.Drawing.Color.FromArgb(CType(CType(71, Byte), Integer), CType(CType(85, Byte), Integer), CType(CType(105, Byte), Integer))
+        Me.lblHomeNote.Location = New System.Drawing.Point(60, 557)
+        Me.lblHomeNote.Name = "lblHomeNote"
+        Me.lblHomeNote.Size = New System.Drawing.Size(470, 15)
+        Me.lblHomeNote.TabIndex = 14
+        Me.lblHomeNote.Text = "누리솔루션은 대한민국 사업자 필수품, 최고의 경리프로그램 - 누리장부 개발사입니다."
         '
         'lblHome
         '
@@ -327,7 +327,7 @@ Partial Class frmCopyProcess
         Me.BackColor = System.Drawing.Color.White
         Me.ClientSize = New System.Drawing.Size(714, 601)
         Me.Controls.Add(Me.lblHome)
-        Me.Controls.Add(Me.Label2)
+        Me.Controls.Add(Me.lblHomeNote)
         Me.Controls.Add(Me.imgHome)
         Me.Controls.Add(Me.lblFooterLine)
         Me.Controls.Add(Me.pnlLog)
@@ -379,7 +379,7 @@ Partial Class frmCopyProcess
     Friend WithEvents txtStatus As RichTextBox
     Friend WithEvents lblFooterLine As Label
     Friend WithEvents imgHome As PictureBox
-    Friend WithEvents Label2 As Label
+    Friend WithEvents lblHomeNote As Label
     Friend WithEvents lblHome As Label
     Friend WithEvents ToolTip1 As ToolTip
 

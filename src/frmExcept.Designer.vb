@@ -46,7 +46,7 @@ Partial Class frmExcept
         Me.lblEx2 = New System.Windows.Forms.Label
         Me.lblEx3 = New System.Windows.Forms.Label
         Me.lblEx4 = New System.Windows.Forms.Label
-        Me.Label2 = New System.Windows.Forms.Label
+        Me.lblTip = New System.Windows.Forms.Label
         Me.cmdOK = New System.Windows.Forms.Button
         Me.cmdCancel = New System.Windows.Forms.Button
         Me.ToolTip1 = New System.Windows.Forms.ToolTip
@@ -271,13 +271,13 @@ Partial Class frmExcept
         Me.lblEx4.Size = New System.Drawing.Size(290, 36)
         Me.lblEx4.Text = "* 는 여러 글자, ? 는 한 글자. 와일드카드 없이 .tmp 처럼 쓰면 그 문자열로 끝나는 파일 제외"
         '
-        'Label2
+        'lblTip
         '
-        Me.Label2.ForeColor = System.Drawing.Color.Red
-        Me.Label2.Location = New System.Drawing.Point(15, 544)
-        Me.Label2.Name = "Label2"
-        Me.Label2.Size = New System.Drawing.Size(440, 36)
-        Me.Label2.Text = "메인화면에서 마우스 오른쪽 단추를 눌러 폴더나 확장자를 바로 추가할 수 있습니다."
+        Me.lblTip.ForeColor = System.Drawing.Color.Red
+        Me.lblTip.Location = New System.Drawing.Point(15, 544)
+        Me.lblTip.Name = "lblTip"
+        Me.lblTip.Size = New System.Drawing.Size(440, 36)
+        Me.lblTip.Text = "메인화면에서 마우스 오른쪽 단추를 눌러 폴더나 확장자를 바로 추가할 수 있습니다."
         '
         'cmdOK
         '
@@ -306,7 +306,7 @@ Partial Class frmExcept
         Me.ClientSize = New System.Drawing.Size(666, 590)
         Me.Controls.Add(Me.cmdCancel)
         Me.Controls.Add(Me.cmdOK)
-        Me.Controls.Add(Me.Label2)
+        Me.Controls.Add(Me.lblTip)
         Me.Controls.Add(Me.fraFile)
         Me.Controls.Add(Me.fraFolder)
         Me.Font = New System.Drawing.Font("맑은 고딕", 9.0!)
@@ -347,7 +347,7 @@ Partial Class frmExcept
     Friend WithEvents lblEx2 As System.Windows.Forms.Label
     Friend WithEvents lblEx3 As System.Windows.Forms.Label
     Friend WithEvents lblEx4 As System.Windows.Forms.Label
-    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents lblTip As System.Windows.Forms.Label
     Friend WithEvents cmdOK As System.Windows.Forms.Button
     Friend WithEvents cmdCancel As System.Windows.Forms.Button
     Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip

@@ -17,7 +17,7 @@ Partial Class frmMain
         Me.lblHomeUrl = New System.Windows.Forms.ToolStripStatusLabel()
         Me.tabMain = New System.Windows.Forms.TabControl()
         Me.tabFolder = New System.Windows.Forms.TabPage()
-        Me.AB2 = New System.Windows.Forms.ToolStrip()
+        Me.tbMain = New System.Windows.Forms.ToolStrip()
         Me.tbAddFolder = New System.Windows.Forms.ToolStripButton()
         Me.tbDelFolder = New System.Windows.Forms.ToolStripButton()
         Me.tbExcept = New System.Windows.Forms.ToolStripButton()
@@ -59,7 +59,7 @@ Partial Class frmMain
         Me.StatusBar.SuspendLayout()
         Me.tabMain.SuspendLayout()
         Me.tabFolder.SuspendLayout()
-        Me.AB2.SuspendLayout()
+        Me.tbMain.SuspendLayout()
         CType(Me.splitMain, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.splitMain.Panel1.SuspendLayout()
         Me.splitMain.Panel2.SuspendLayout()
@@ -162,7 +162,7 @@ Partial Class frmMain
         '
         Me.tabFolder.Controls.Add(Me.splitMain)
         Me.tabFolder.Controls.Add(Me.pnlBottom)
-        Me.tabFolder.Controls.Add(Me.AB2)
+        Me.tabFolder.Controls.Add(Me.tbMain)
         Me.tabFolder.Location = New System.Drawing.Point(4, 24)
         Me.tabFolder.Name = "tabFolder"
         Me.tabFolder.Padding = New System.Windows.Forms.Padding(3)
@@ -171,15 +171,15 @@ Partial Class frmMain
         Me.tabFolder.Text = "폴더 백업"
         Me.tabFolder.UseVisualStyleBackColor = True
         '
-        'AB2
+        'tbMain
         '
-        Me.AB2.GripStyle = System.Windows.Forms.ToolStripGripStyle.Hidden
-        Me.AB2.ImageScalingSize = New System.Drawing.Size(16, 16)
-        Me.AB2.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tbAddFolder, Me.tbDelFolder, Me.tbExcept, Me.tbSep1, Me.tbBackUp})
-        Me.AB2.Location = New System.Drawing.Point(3, 3)
-        Me.AB2.Name = "AB2"
-        Me.AB2.Size = New System.Drawing.Size(986, 25)
-        Me.AB2.TabIndex = 0
+        Me.tbMain.GripStyle = System.Windows.Forms.ToolStripGripStyle.Hidden
+        Me.tbMain.ImageScalingSize = New System.Drawing.Size(16, 16)
+        Me.tbMain.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tbAddFolder, Me.tbDelFolder, Me.tbExcept, Me.tbSep1, Me.tbBackUp})
+        Me.tbMain.Location = New System.Drawing.Point(3, 3)
+        Me.tbMain.Name = "tbMain"
+        Me.tbMain.Size = New System.Drawing.Size(986, 25)
+        Me.tbMain.TabIndex = 0
         '
         'tbAddFolder
         '
@@ -504,8 +504,8 @@ Partial Class frmMain
         Me.mnuMain.PerformLayout()
         Me.StatusBar.ResumeLayout(False)
         Me.StatusBar.PerformLayout()
-        Me.AB2.ResumeLayout(False)
-        Me.AB2.PerformLayout()
+        Me.tbMain.ResumeLayout(False)
+        Me.tbMain.PerformLayout()
         Me.splitMain.Panel1.ResumeLayout(False)
         Me.splitMain.Panel2.ResumeLayout(False)
         CType(Me.splitMain, System.ComponentModel.ISupportInitialize).EndInit()
@@ -539,6 +539,6 @@ Partial Class frmMain
     Friend WithEvents lblHomeUrl As System.Windows.Forms.ToolStripStatusLabel
     Friend WithEvents tabMain As System.Windows.Forms.TabControl
     Friend WithEvents tabFolder As System.Windows.Forms.TabPage
-    Friend WithEvents AB2 As System.Windows.Forms.ToolStrip
+    Friend WithEvents tbMain As System.Windows.Forms.ToolStrip
 
 End Class

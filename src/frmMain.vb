@@ -330,7 +330,7 @@ Partial Public Class frmMain
         tabFolder.Padding = New System.Windows.Forms.Padding(DpiPx(8), DpiPx(4), DpiPx(8), DpiPx(8))
         splitMain.SplitterWidth = DpiPx(8)
         pnlBottom.Padding = New System.Windows.Forms.Padding(0, DpiPx(8), 0, 0)
-        AB2.Padding = New System.Windows.Forms.Padding(DpiPx(2), DpiPx(2), DpiPx(2), DpiPx(4))
+        tbMain.Padding = New System.Windows.Forms.Padding(DpiPx(2), DpiPx(2), DpiPx(2), DpiPx(4))
         ' _treeCard stays Nothing until ModernizeLayout has run, so the card padding is skipped
         ' before then.
         If _treeCard IsNot Nothing Then
@@ -390,7 +390,7 @@ Partial Public Class frmMain
         imlLV.Images.Add("exceptfile", ShellIcons.Pad(UiHelper.LoadBitmap("res_exceptfile.ico", sz), sz, imlLV.ImageSize.Height))
 
         ' 버튼 바/팝업 메뉴의 아이콘도 배율에 맞춤
-        AB2.ImageScalingSize = New System.Drawing.Size(sz, sz)
+        tbMain.ImageScalingSize = New System.Drawing.Size(sz, sz)
         bnFolderPop.ImageScalingSize = New System.Drawing.Size(sz, sz)
         bnFilePop.ImageScalingSize = New System.Drawing.Size(sz, sz)
         tbAddFolder.Image = UiHelper.LoadBitmap("tv_addfolder.ico", sz)
