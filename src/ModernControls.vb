@@ -189,7 +189,7 @@ Public Class ShineBanner
         If _image Is Nothing OrElse Width <= 0 OrElse Height <= 0 Then Return Rectangle.Empty
         ' The image is scaled to fit without changing its aspect ratio. For example, a 400x100
         ' image in 200x80 gives ratio 0.5, so 200x50 drawn at y 15.
-        Dim ratio As Double = Math.Min(CDbl(Width) / _image.Width, CDbl(Height) / _image.Height)
+        Dim ratio As Double = Math.Min(Width / _image.Width, Height / _image.Height)
         Dim w As Integer = CInt(_image.Width * ratio)
         Dim h As Integer = CInt(_image.Height * ratio)
         Return New Rectangle((Width - w) \ 2, (Height - h) \ 2, w, h)

@@ -465,7 +465,7 @@ Partial Public Class frmMain
     Private Function GuideFont(ByVal pt As Single, Optional ByVal style As FontStyle = FontStyle.Regular) As Font
         ' Converts points to pixels at the current DPI. For example, 9 pt at 96 DPI gives 12 px.
         ' GraphicsUnit.Pixel keeps the size from being scaled again.
-        Return New Font("맑은 고딕", pt * CSng(Me.DeviceDpi) / 72.0F, style, GraphicsUnit.Pixel)
+        Return New Font("맑은 고딕", pt * Me.DeviceDpi / 72.0F, style, GraphicsUnit.Pixel)
     End Function
 
     ' =========================================================================
@@ -658,7 +658,7 @@ Partial Public Class frmMain
                     Using white As New SolidBrush(Color.White)
                         Using sf As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
                             ' The 2% downward offset is applied to the glyph's layout rectangle.
-                            g.DrawString(mark, markFont, white, New RectangleF(0.0F, size * 0.02F, CSng(size), CSng(size)), sf)
+                            g.DrawString(mark, markFont, white, New RectangleF(0.0F, size * 0.02F, size, size), sf)
                         End Using
                     End Using
                 End Using

@@ -82,7 +82,7 @@ Partial Public Class frmMain
             Exit Sub
         End If
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-        Using pen As New Pen(_guideLine, CSng(Math.Max(2, DpiPx(2))))
+        Using pen As New Pen(_guideLine, Math.Max(2, DpiPx(2)))
             For k As Integer = 0 To blocks.Count - 2
                 Dim b1 = blocks(k).Badge
                 Dim b2 = blocks(k + 1).Badge

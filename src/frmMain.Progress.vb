@@ -189,7 +189,7 @@ Partial Public Class frmMain
         Dim st As BackupEngine.Stats = engine.GetStats()
         If st.TotalFiles > 0 Then
             ' Clamped to 0–100 because processed counts can briefly exceed the total.
-            Dim pct As Integer = CInt(Math.Max(0.0, Math.Min(100.0, CDbl(st.ProcessedFiles) / CDbl(st.TotalFiles) * 100.0)))
+            Dim pct As Integer = CInt(Math.Max(0.0, Math.Min(100.0, st.ProcessedFiles / st.TotalFiles * 100.0)))
             ' The progress bar and label are written only on change, to avoid a redraw on every
             ' tick.
             If Not cf.pbFile.Value = pct Then cf.pbFile.Value = pct
@@ -246,7 +246,7 @@ Partial Public Class frmMain
         ' For example, 50 MB copied over 2 s shows 25.0 MB/s.
         If dt < 1.5 Then Return   ' 측정 구간이 너무 짧으면 건너뜀
         Dim filesPerSec As Double = (st.CopiedFiles - oldest.Stat.CopiedFiles) / dt
-        Dim mbPerSec As Double = CDbl(st.CopiedBytes - oldest.Stat.CopiedBytes) / dt / (1024.0 * 1024.0)
+        Dim mbPerSec As Double = (st.CopiedBytes - oldest.Stat.CopiedBytes) / dt / (1024.0 * 1024.0)
         cf.lblSpeed.Text = SpeedText(filesPerSec, mbPerSec)
         cf.lblRemain.Text = EstimateRemaining(st, oldest.Stat, dt)
     End Sub
@@ -260,7 +260,7 @@ Partial Public Class frmMain
         ' 작업 전체 평균 속도 · 총 규모로 마무리. "남은 시간"은 "작업 완료/중지됨"으로 전환한다.
         Dim sec As Double = Math.Max(0.001, totalSeconds)
         cf.lblCapSpeed.Text = "평균 복사 속도"
-        cf.lblSpeed.Text = If(_sumCopiedFiles > 0, SpeedText(_sumCopiedFiles / sec, CDbl(_sumCopiedBytes) / sec / (1024.0 * 1024.0)), "복사한 파일 없음")
+        cf.lblSpeed.Text = If(_sumCopiedFiles > 0, SpeedText(_sumCopiedFiles / sec, _sumCopiedBytes / sec / (1024.0 * 1024.0)), "복사한 파일 없음")
         cf.lblCapCount.Text = "복사한 파일"
         cf.lblCount.Text = _sumCopiedFiles.ToString("#,##0") & "개 · " & (_sumCopiedBytes / (1024.0 * 1024.0 * 1024.0)).ToString("#,##0.00") & " GB"
         cf.lblCapRemain.Text = If(_cancelSign, "작업 중지됨", "작업 완료")
@@ -269,8 +269,8 @@ Partial Public Class frmMain
 
     Private Shared Function EstimateRemaining(st As BackupEngine.Stats, prev As BackupEngine.Stats, dt As Double) As String
         If st.TotalFiles <= 0 Then Return "계산 중"
-        Dim filesPerSec As Double = CDbl(st.ProcessedFiles - prev.ProcessedFiles) / dt
-        Dim bytesPerSec As Double = CDbl(st.ProcessedBytes - prev.ProcessedBytes) / dt
+        Dim filesPerSec As Double = (st.ProcessedFiles - prev.ProcessedFiles) / dt
+        Dim bytesPerSec As Double = (st.ProcessedBytes - prev.ProcessedBytes) / dt
         Dim remainFiles As Long = Math.Max(0, st.TotalFiles - st.ProcessedFiles)
         Dim remainBytes As Long = Math.Max(0, st.TotalBytes - st.ProcessedBytes)
         If remainFiles = 0 Then Return "곧 완료"
