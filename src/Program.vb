@@ -120,8 +120,8 @@ Public Module Program
             '설정에 마지막 실행 위치를 기록한다.
             SystemInfo.SaveAppPathSetting()
 
-            IsAdmin = IO.File.Exists(IO.Path.Combine(AppPath, "frmMain.frm")) OrElse
-                      IO.File.Exists(IO.Path.Combine(AppPath, "frmMain.vb"))
+            IsDevFolder = IO.File.Exists(IO.Path.Combine(AppPath, "frmMain.frm")) OrElse
+                          IO.File.Exists(IO.Path.Combine(AppPath, "frmMain.vb"))
             SystemCode = SystemInfo.GetSystemCode()
             TempPath = IO.Path.Combine(AppPath, "Temp")
             ' A failed create is ignored; TempPath is still set, so code using it must cope with
@@ -248,7 +248,7 @@ Public Module AppGlobals
     Public AppPath As String = String.Empty
     Public TempPath As String = String.Empty
     Public AppSettings As String = String.Empty
-    Public IsAdmin As Boolean
+    Public IsDevFolder As Boolean
     Public IsDual As Boolean
     Public ReadOnly LockedColor As Color = Color.FromArgb(&HF3, &HF3, &HE4)
     Public ReadOnly OptionColor As Color = Color.FromArgb(&HFF, &HFC, &HEC)

@@ -31,7 +31,7 @@ Partial Public Class frmMain
         End If
 
         '개발환경에서의 업데이트
-        If AppGlobals.IsAdmin Then
+        If AppGlobals.IsDevFolder Then
             AutoUpdate.WriteLog("건너뜀: 개발 환경")
             Return
         ElseIf IsPrevInstance() Then
@@ -186,9 +186,9 @@ Partial Public Class frmMain
     ' 툴바/메뉴
     ' =========================================================================
     Private Sub mnuUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuUpdate.Click
-        ' This is the same IsAdmin gate that makes frmMain_Shown skip the check. Here the user is
+        ' This is the same IsDevFolder gate that makes frmMain_Shown skip the check. Here the user is
         ' told instead.
-        If AppGlobals.IsAdmin Then
+        If AppGlobals.IsDevFolder Then
             Info("개발 환경에서는 업데이트를 적용하지 않습니다.")
             Return
         End If

@@ -159,7 +159,7 @@ Partial Public Class frmMain
             If fi.Exists Then
                 AddFileItems(New List(Of ListViewItem) From {MakeFileItem(fi, node.Name, ExceptRules.IsInExceptList(fi.Name, AppGlobals.ExceptFile))})
             End If
-            _treeTag = node.Name
+            _lastNodeName = node.Name
             Return
         End If
 
@@ -172,7 +172,7 @@ Partial Public Class frmMain
             tvFolder.BeginUpdate()
             Try
                 'OPEN/CLOSE
-                If _treeTag = node.Name Then
+                If _lastNodeName = node.Name Then
                     '또 클릭한거라면 노드 열고 닫기
                     If _bRightButton Then Exit Try '우측버튼 Toggle하지말고 그냥 펴놔
                     node.Toggle()
@@ -190,7 +190,7 @@ Partial Public Class frmMain
         End If
 
         ' Remembered so the next click on the same node toggles it instead of reloading.
-        _treeTag = node.Name
+        _lastNodeName = node.Name
     End Sub
 
 #End Region

@@ -39,7 +39,7 @@ Partial Public Class frmMain
     Private ReadOnly imlLV As New ImageList() With {.ColorDepth = ColorDepth.Depth32Bit, .ImageSize = New System.Drawing.Size(16, 16)}
     Private ReadOnly _sorter As New ListViewSorter()
     Private _bRightButton As Boolean
-    Private _treeTag As String = String.Empty
+    Private _lastNodeName As String = String.Empty
     ' 사용방법 안내를 이미 보여 줬는지
     Private _helpShown As Boolean
     Private _closeAfterCopy As Boolean

@@ -91,7 +91,7 @@ Public Class AutoUpdateTests
             app.MakeFile("Temp/update/changed.dll", "new build")
             Dim update As New AutoUpdate.UpdateInfo With {.Version = "9999.0.0.1"}
             update.Needed("changed.dll") = Sha("new build")
-            AppGlobals.IsAdmin = True
+            AppGlobals.IsDevFolder = True
             Using main As New frmMain()
                 main.Show()
                 ' The process started in place of the new version never leaves the start marker.

@@ -4,7 +4,7 @@ Public Class ProgramJobTests
     Public Sub Start_ShowsTreeAndTabs_AndExitSavesWindowPosition()
         Using app As New TempAppFolder()
             app.MakeFile("backup.lst", "/srv/없는 폴더")
-            AppGlobals.IsAdmin = True   ' no update check from the test
+            AppGlobals.IsDevFolder = True   ' no update check from the test
             Using main As New frmMain()
                 main.Show()
                 Application.DoEvents()
@@ -59,7 +59,7 @@ Public Class ProgramJobTests
                 Directory.CreateDirectory(Path.Combine(big, "d" & i))
             Next
             app.MakeFile("backup.lst", big)
-            AppGlobals.IsAdmin = True
+            AppGlobals.IsDevFolder = True
             Using main As New frmMain()
                 main.Show()
                 Dim node As TreeNode = main.tvFolder.Nodes(big)
@@ -73,7 +73,7 @@ Public Class ProgramJobTests
     End Sub
 
     Private Shared Function DesktopChecked() As Boolean
-        AppGlobals.IsAdmin = True
+        AppGlobals.IsDevFolder = True
         Using main As New frmMain()
             main.Show()
             Dim checked As Boolean = main.tvFolder.Nodes(0).Nodes.Cast(Of TreeNode)().First(Function(n) n.Text = "바탕화면").Checked
